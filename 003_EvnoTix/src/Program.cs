@@ -1,0 +1,80 @@
+using System;
+using System.Linq;
+using Microsoft.AspNetCore;
+using Microsoft.AspNetCore.Hosting;
+using Microsoft.Extensions.Configuration;
+using Microsoft.Extensions.Hosting;
+using Microsoft.VisualBasic.ApplicationServices;
+using Microsoft.VisualBasic.CompilerServices;
+using Microsoft.Win32;
+namespace EvnoTix
+{
+    public class Program
+    {
+        public static void Main(string[] args)
+        {
+            if (args.Length < 1)
+            {
+                Exception argEx = new Exception("You must specify command line argument (i.e. 192.168.1.100:8080)");
+                throw argEx;
+            }
+
+            // args[0] is rewritten before building the host because UseUrls reads args[0].
+            args[0] = GetURL(args[0]);
+            CreateHostBuilder(args).Build().Run();
+        }
+
+
+        private static string GetURL(string args)
+        {
+            bool httpsInUse = false;
+
+            string portGlobal = $"localhost:5000";
+
+            if (args.Length < 1)
+            {
+                Exception argEx = new Exception("You must specify command line argument (i.e. 192.168.1.100:8080)");
+                throw argEx;
+            }
+            portGlobal = args;
+
+            if (!portGlobal.Contains(":"))
+            {
+                portGlobal = $"{portGlobal}" + ":5000";
+            }
+
+            if (portGlobal == "")
+            {
+                Exception nullEx = new Exception("You must set global set up variable WepAppIp (i.e. 192.168.1.100:8080)");
+                throw nullEx;
+            }
+            if (httpsInUse)
+            {
+                portGlobal = "https://" + portGlobal;
+            }
+            else
+            {
+                portGlobal = "http://" + portGlobal;
+            }
+
+            args = portGlobal;
+            return args;
+
+        }
+
+        /// <summary>
+        /// UseWindowsService lets the process run as a Windows service. Outside a service it has no
+        /// effect.
+        /// </summary>
+        public static IHostBuilder CreateHostBuilder(string[] args) =>
+            Host.CreateDefaultBuilder(args)
+                .UseWindowsService()
+                .ConfigureWebHostDefaults(webBuilder =>
+                {
+                    webBuilder.UseKestrel()
+                    .UseStartup<Startup>()
+                    .UseUrls(args[0])
+                    .UseIISIntegration();
+                });
+    }
+}
