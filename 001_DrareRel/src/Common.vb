@@ -142,7 +142,7 @@ Public Module Common
 
     Public ExportWithHeaders As Boolean = True
 
-    Public Function SQLWithResults(x As String, Optional ByVal keepAlive As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional ByVal vThreaded As Boolean = False) As DataTable
+    Public Function SQLWithResults(x As String, Optional ByVal keepAlive As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional ByVal vThreaded As Boolean = False, Optional vTag As String = "", Optional vTag2 As String = "") As DataTable
         Dim dt As DataTable = Nothing
 
         x = Trim(x)
@@ -157,7 +157,7 @@ Public Module Common
             x = TruncateLastCharacters(x, 2)
         End While
 
-        Dim Arr() As String = x.Split(vbCrLf & "go" & vbCrLf)
+        Dim Arr() As String = x.Split({vbCrLf & "go" & vbCrLf}, StringSplitOptions.None)
         If Arr.Count > 1 Then
             For u As Integer = 0 To Arr.Count - 2
                 If Arr(u) <> "" Then
@@ -258,7 +258,7 @@ Public Module Common
         sqlCommand.Dispose()
     End Function
 
-    Public Function SQLImmediate(x As String, Optional leaveOpen As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional vThreaded As Boolean = False) As String
+    Public Function SQLImmediate(x As String, Optional leaveOpen As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional vThreaded As Boolean = False, Optional vTag As String = "") As String
         Dim xRes As String = ""
         While InStr(x, "  GO", vbBinaryCompare) > 0
             x = x.Replace("  GO", " go")
@@ -271,7 +271,7 @@ Public Module Common
 
         If RENROZORight(x, 2) = "GO" Then x = TruncateLastCharacters(x, 2)
 
-        Dim Arr() As String = x.Split(vbCrLf & "go" & vbCrLf)
+        Dim Arr() As String = x.Split({vbCrLf & "go" & vbCrLf}, StringSplitOptions.None)
         For i As Integer = 0 To Arr.Count - 1
             If Arr(i) <> "" Then
                 x = Arr(i)
@@ -723,6 +723,52 @@ Public Module Common
             End If
         Catch ex As Exception
 
+        End Try
+    End Sub
+
+    Public PosTemp As String = ""
+    Public RENROZOTempDB As String = "vrptempdb"
+
+    Public Function GetTempTableName(vName As String) As String
+        Return RENROZOTempDB & ".dbo." & vName & "_" & StoreNo & "_" & CashRegisterNo
+    End Function
+
+    Public Sub DataTableToSQLTable(ByRef dt As DataTable, vTable As String)
+        Try
+            DelTemp(vTable)
+            Dim xCols As String = ""
+            Dim xNames As String = ""
+            Dim xParams As String = ""
+            For i As Integer = 0 To dt.Columns.Count - 1
+                Dim xType As String
+                Select Case Type.GetTypeCode(dt.Columns(i).DataType)
+                    Case TypeCode.Int16, TypeCode.Int32, TypeCode.Byte : xType = "int"
+                    Case TypeCode.Int64 : xType = "bigint"
+                    Case TypeCode.Decimal : xType = "decimal(18,4)"
+                    Case TypeCode.Double, TypeCode.Single : xType = "float"
+                    Case TypeCode.Boolean : xType = "bit"
+                    Case TypeCode.DateTime : xType = "datetime"
+                    Case Else : xType = "nvarchar(max)"
+                End Select
+                Dim xName As String = "[" & dt.Columns(i).ColumnName.Replace("]", "]]") & "]"
+                xCols &= If(i = 0, "", ",") & xName & " " & xType & " NULL"
+                xNames &= If(i = 0, "", ",") & xName
+                xParams &= If(i = 0, "", ",") & "@p" & i
+            Next
+            If SQLImmediate("CREATE TABLE " & vTable & " (" & xCols & ")", True) <> "" Then Exit Sub
+            If mySQLConnection.State = ConnectionState.Closed Then mySQLConnection.ConnectionString = Cnn : mySQLConnection.Open()
+            For Each R As DataRow In dt.Rows
+                Using sqlCommand As New SqlCommand("INSERT INTO " & vTable & " (" & xNames & ") VALUES (" & xParams & ")", mySQLConnection)
+                    For i As Integer = 0 To dt.Columns.Count - 1
+                        Dim xValue As Object = R(i)
+                        If Not IsDBNull(xValue) AndAlso Type.GetTypeCode(dt.Columns(i).DataType) = TypeCode.Object Then xValue = xValue.ToString()
+                        sqlCommand.Parameters.AddWithValue("@p" & i, xValue)
+                    Next
+                    sqlCommand.ExecuteNonQuery()
+                End Using
+            Next
+        Catch ex As Exception
+            SQLRes = ex.Message
         End Try
     End Sub
 
