@@ -4,7 +4,6 @@ using System.ComponentModel.DataAnnotations;
 using System.Data;
 using Microsoft.AspNetCore.Http;
 using System.Data.SqlClient;
-using DrareRel.Web;
 
 namespace EvnoTix.Models.VRPDB
 {

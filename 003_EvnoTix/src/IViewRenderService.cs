@@ -1,0 +1,9 @@
+using System.Threading.Tasks;
+
+namespace EvnoTix
+{
+    public interface IViewRenderService
+    {
+        Task<string> RenderToStringAsync(string viewName, object model);
+    }
+}

@@ -1,0 +1,46 @@
+namespace EvnoTix.Models.VRPDB
+{
+  /// <summary>
+  /// A /^Caption^/ or /^Caption~D^/ marker found in a query's text.
+  /// </summary>
+  public class RpQueryParameter : RpQueryParameterView
+  {
+    string _name;
+
+    /// <summary>
+    /// The position of the marker in the query.
+    /// </summary>
+    public int Id { get; set; }
+
+    /// <summary>
+    /// The matched marker; setting it sets Caption to the text between "/^" and "^/" without a
+    /// "~D" suffix.
+    /// </summary>
+    public string Name
+    {
+      get
+      {
+        return _name;
+      }
+      set
+      {
+        _name = value;
+        var caption = value.Substring(2, value.Length - 4);
+        if (caption.EndsWith("~D") || caption.EndsWith("~d"))
+          caption = caption.Substring(0, caption.Length - 2);
+        Caption = caption;
+      }
+    }
+
+    /// <summary>
+    /// The text the value replaces in the query: the marker itself.
+    /// </summary>
+    public string Placeholder
+    {
+      get
+      {
+        return _name;
+      }
+    }
+  }
+}

@@ -1,0 +1,6 @@
+namespace EvnoTix.Services
+{
+    public interface IEmailSender
+    {
+    }
+}
