@@ -98,7 +98,7 @@ namespace EvnoTix
         /// </summary>
         private void ConfigureDrareRel()
         {
-            string iniPath = @"C:\POS\RENROZO.INI";
+            string iniPath = GetDrareRelINIfilePath();
             Common.CreateINIFromCentral(iniPath);
             
             var d = Common.SQLWithResults("select AppID, AppName from WebApps  with (nolock) Where isVisible = 1;", false, 500000);
