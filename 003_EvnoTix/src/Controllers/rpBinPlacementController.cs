@@ -43,8 +43,27 @@ namespace EvnoTix.Controllers
             if (!_UsersManager.WebAppAllowedToUse(this._App.AppName, this._App.Licenses, this.HttpContext))
                 this.ViewData["ShowModalDialog"] = "_DialogMessageModalNoMoreLicenses";
             DataTable dt = _RENROZOData.SQLWithResults("select a.* from rpqueries a  with (nolock) where not exists(select * from QueryScheduler b  with (nolock) where a.queryid=b.queryid and destinationtype='execute') AND a.WebSuite != 0 ORDER BY a.QueryID");
+            AddAllowedToRunColumn(dt);
+            ViewData["dt"] = dt;
             MainMenuMessage message = new MainMenuMessage();
-            return View();
+            return View(message);
+        }
+
+        private void AddAllowedToRunColumn(DataTable dt)
+        {
+            dt.Columns.Add(new DataColumn("AllowedToRun"));
+            foreach (DataRow dr in dt.Rows)
+                dr["AllowedToRun"] = _UsersManager.OkToRun(HttpContext.Session.GetString("UserName"), Convert.ToInt32(dr["QueryID"])) ? "1" : "0";
+        }
+
+        public IActionResult Download(string fileName)
+        {
+            if (HttpContext.Session.GetString("UserName") == null)
+                return RedirectToAction("Login", "MainMenu");
+            var content = fileName == null ? null : HttpContext.Session.GetString(fileName);
+            if (content == null)
+                return NotFound();
+            return File(System.Text.Encoding.UTF8.GetBytes(content), fileName.EndsWith(".csv") ? "text/csv" : "text/html", fileName);
         }
 
 

@@ -256,6 +256,16 @@ namespace EvnoTix.Controllers
       }
       return View(queryModel);
     }
+    /// <summary>
+    /// The CSV or HTML of a result, kept in the session under its file name.
+    /// </summary>
+    public IActionResult Download(string fileName)
+    {
+      if (HttpContext.Session.GetString("UserName") == null) return RedirectToAction("Login", "MainMenu");
+      var content = fileName == null ? null : HttpContext.Session.GetString(fileName);
+      if (content == null) return NotFound();
+      return File(System.Text.Encoding.UTF8.GetBytes(content), fileName.EndsWith(".csv") ? "text/csv" : "text/html", fileName);
+    }
     private string InsertParameterValuesIntoQuery(string query, List<RpQueryParameter> parameters)
     {
       foreach (var parameter in parameters)
