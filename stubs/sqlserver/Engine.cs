@@ -13,6 +13,7 @@ public sealed class Session
     public string Database { get; set; } = "master";
     internal int Id;
     internal bool NoCount;
+    internal TableInfo? IdentityInsert;
     internal readonly Dictionary<string, TableInfo> Locals = new(StringComparer.OrdinalIgnoreCase);
 }
 
@@ -84,6 +85,7 @@ public sealed partial class Engine
             foreach (var t in s.Locals.Values) Sql("DROP TABLE " + t.Ref, new());
             s.Locals.Clear();
             s.NoCount = false;
+            s.IdentityInsert = null;
         }
     }
 
@@ -329,6 +331,9 @@ public sealed partial class Engine
             case PredicateSetStatement ps:
                 if (ps.Options.HasFlag(SetOptions.NoCount)) f.S.NoCount = ps.IsOn;
                 break;
+            case SetIdentityInsertStatement ii:
+                f.S.IdentityInsert = ii.IsOn ? Resolve(ii.Table, f) : null;
+                break;
             case SetTransactionIsolationLevelStatement or BeginTransactionStatement or CommitTransactionStatement
                 or RollbackTransactionStatement or PrintStatement or SetCommandStatement:
                 break;
@@ -463,6 +468,8 @@ public sealed partial class Engine
         var cols = spec.Columns.Count > 0
             ? spec.Columns.Select(c => t.Col(c.MultiPartIdentifier.Identifiers[^1].Value)).ToList()
             : t.Cols.Where(c => !c.Identity).ToList();
+        if (cols.Any(c => c.Identity) && f.S.IdentityInsert != t)
+            throw new SqlErr(544, $"Cannot insert explicit value for identity column in table '{t.Name}' when IDENTITY_INSERT is set to OFF.");
         var tx = new Tx(this, f);
         var sc = new Scope();
         var defs = t.Cols.Where(c => !cols.Contains(c) && c.Default != null).ToList();
@@ -686,7 +693,9 @@ public sealed partial class Engine
         }
         var missing = proc.Parameters.FirstOrDefault(p => !given.Contains(p.VariableName.Value));
         if (missing != null) throw new SqlErr(201, $"Procedure or function '{name}' expects parameter '{missing.VariableName.Value}', which was not supplied.");
+        var nocount = f.S.NoCount;
         RunList(proc.StatementList, g);
+        f.S.NoCount = nocount;
         foreach (var (p, target) in outs)
         {
             var tv = f.Var(target);

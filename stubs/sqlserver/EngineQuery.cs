@@ -458,7 +458,7 @@ sealed partial class Engine
         {
             var name = fc.FunctionName.Value.ToLowerInvariant();
             var ps = fc.Parameters;
-            if (fc.CallTarget != null || e._funcs.ContainsKey(name))
+            if (fc.CallTarget != null)
             {
                 var fn = e._funcs.GetValueOrDefault(name) ?? throw new SqlErr(4121,
                     $"Cannot find either column \"dbo\" or the user-defined function or aggregate \"dbo.{fc.FunctionName.Value}\", or the name is ambiguous.");
