@@ -184,7 +184,7 @@ Public Module Common
         If IsolationLevel <> "" Then
             Select Case IsolationLevel
                 Case "uncommitted", "nolock", "READ UNCOMMITTED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL READ UNCOMMITTED "
-                Case "lock", "COMMITTED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL COMMITTED "
+                Case "lock", "COMMITTED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL READ COMMITTED "
                 Case "REPEATABLE", "REPEATABLE READ" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL REPEATABLE READ "
                 Case "SNAPSHOT" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL SNAPSHOT "
                 Case "SERIALIZABLE", "SERIALIZE", "SERIALIZED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL SERIALIZABLE "
@@ -281,7 +281,7 @@ Public Module Common
                 If IsolationLevel <> "" Then
                     Select Case IsolationLevel
                         Case "uncommitted", "nolock", "READ UNCOMMITTED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL READ UNCOMMITTED "
-                        Case "lock", "COMMITTED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL COMMITTED "
+                        Case "lock", "COMMITTED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL READ COMMITTED "
                         Case "REPEATABLE", "REPEATABLE READ" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL REPEATABLE READ "
                         Case "SNAPSHOT" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL SNAPSHOT "
                         Case "SERIALIZABLE", "SERIALIZE", "SERIALIZED" : IsolationLevel = "SET TRANSACTION ISOLATION LEVEL SERIALIZABLE "

@@ -52,7 +52,7 @@ End Class
 Public Class Smtp
     Implements IDisposable
     Public ReadOnly Port As Integer = Db.FreePort()
-    Private ReadOnly Box As String = Directory.CreateTempSubdirectory("mail").FullName
+    Private ReadOnly Box As String = Path.Combine(Db.Dir, "mail" & Port) ' aiosmtpd makes it
     Private ReadOnly P As Process = Process.Start("/usr/bin/python3", {"-m", "aiosmtpd", "-n", "-l", "127.0.0.1:" & Port, "-c", "aiosmtpd.handlers.Mailbox", Box})
 
     Public Sub New()

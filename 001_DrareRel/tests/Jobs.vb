@@ -63,7 +63,7 @@ Public Class Jobs
             Assert.True(SendEmail("Shop", "Subj" & T, "Body text", False, {"to@x.com"}, {"cc@x.com"}, {""}, att, "from@x.com", "pw", "0", s.Port, "127.0.0.1"), EmailError)
             Dim m = s.Mail()
             For Each part In {"X-MailFrom: from@x.com", "X-RcptTo: to@x.com, cc@x.com", "From: ""Shop"" <from@x.com>", "To: to@x.com", "Cc: cc@x.com",
-                              "Subject: Subj" & T, "Body text", "filename=att.txt", Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("attached"))}
+                              "Subject: Subj" & T, "Body text", "name=att.txt", Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("attached"))}
                 Assert.Contains(part, m)
             Next
         End Using

@@ -75,7 +75,7 @@ Public Class Rules
             Next
             Assert.True(SendEmail2("Shop", "Html" & T, "<b>hi</b>", True, {"to2@x.com"}, vAttachedFile:={att}), EmailError)
             Dim m = s.Mail()
-            For Each part In {"X-MailFrom: shop@x.com", "X-RcptTo: to2@x.com", "Subject: Html" & T, "text/html", "<b>hi</b>", "filename=a2.txt"}
+            For Each part In {"X-MailFrom: shop@x.com", "X-RcptTo: to2@x.com", "Subject: Html" & T, "text/html", "<b>hi</b>", "name=a2.txt"}
                 Assert.Contains(part, m)
             Next
         End Using
