@@ -1157,7 +1157,7 @@ Public Module Common
             mail.Dispose()
         Catch ex As Exception
             EmailError = ex.Message
-            SQLImmediate("insert into activitylog values('" & StoreNo & "','" & CashRegisterNo & "','Email',getdate(),'Failed Email','" & vUser & "','','drarerel Email',0,'" & EmailError.Replace("'", "`") & "',gettrpserno('" & StoreNo & "'))", True)
+            SQLImmediate("insert into activitylog values('" & StoreNo & "','" & CashRegisterNo & "','Email',getdate(),'Failed Email','" & vUser & "','','drarerel Email',0,'" & EmailError.Replace("'", "`") & "',dbo.gettrpserno('" & StoreNo & "'))", True)
             Return False
         End Try
         Return True 'successful
