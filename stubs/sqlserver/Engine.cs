@@ -114,7 +114,11 @@ public sealed partial class Engine
             {
                 foreach (var p in parameters) f.Vars[p.Name] = new Var { T = p.Type, V = Vals.ToStore(p.Value) };
                 var script = (TSqlScript)new TSql160Parser(false).Parse(new StringReader(sql), out var errors);
-                if (errors.Count > 0) throw new SqlErr(102, errors[0].Message);
+                if (errors.Count > 0)
+                {
+                    var near = Regex.Match(sql[Math.Min(errors[0].Offset, sql.Length)..], @"^\s*(\w+|\S)").Groups[1].Value;
+                    throw new SqlErr(102, near == "" ? "Incorrect syntax near the end of the batch." : $"Incorrect syntax near '{near}'.");
+                }
                 foreach (var b in script.Batches)
                     foreach (var st in b.Statements)
                         if (!f.Returned) Run(st, f);

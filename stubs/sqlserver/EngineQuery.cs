@@ -96,7 +96,7 @@ sealed partial class Engine
                 {
                     var (x, t) = Expr(se.Expression, sc);
                     var name = se.ColumnName?.Value ?? (se.Expression is ColumnReferenceExpression cr ? cr.MultiPartIdentifier.Identifiers.Last().Value : "");
-                    items.Add(x);
+                    items.Add(Vals.IsStr(t) ? x + " COLLATE CI" : x);
                     cols.Add(new ResultColumn(name, t));
                 }
                 else throw new SqlErr(141, "A SELECT statement that assigns a value to a variable must not be combined with data-retrieval operations.");
