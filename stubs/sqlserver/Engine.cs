@@ -471,7 +471,7 @@ public sealed partial class Engine
         if (t.View != null) throw new SqlErr(4405, $"View or function '{t.Name}' is not updatable.");
         var cols = spec.Columns.Count > 0
             ? spec.Columns.Select(c => t.Col(c.MultiPartIdentifier.Identifiers[^1].Value)).ToList()
-            : t.Cols.Where(c => !c.Identity).ToList();
+            : spec.InsertSource is ValuesInsertSource { IsDefaultValues: true } ? [] : t.Cols.Where(c => !c.Identity).ToList();
         if (cols.Any(c => c.Identity) && f.S.IdentityInsert != t)
             throw new SqlErr(544, $"Cannot insert explicit value for identity column in table '{t.Name}' when IDENTITY_INSERT is set to OFF.");
         var tx = new Tx(this, f);
