@@ -698,8 +698,8 @@ public sealed partial class Engine
         var missing = proc.Parameters.FirstOrDefault(p => !given.Contains(p.VariableName.Value));
         if (missing != null) throw new SqlErr(201, $"Procedure or function '{name}' expects parameter '{missing.VariableName.Value}', which was not supplied.");
         var nocount = f.S.NoCount;
-        RunList(proc.StatementList, g);
-        f.S.NoCount = nocount;
+        try { RunList(proc.StatementList, g); }
+        finally { f.S.NoCount = nocount; }
         foreach (var (p, target) in outs)
         {
             var tv = f.Var(target);
