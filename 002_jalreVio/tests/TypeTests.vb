@@ -1,0 +1,113 @@
+''' <summary>Each promotion type as CalcPromotions runs it. Expected values are worked out from the code's rules.</summary>
+Public Class TypeTests
+    Inherits PosTest
+
+    <Fact> Sub Bogo_BuyTwoGetOneFree_OddUnitGetsItsPercent()
+        Promo(1, "BogoBuyQty", 2, "BogoGetQty", 1, "BogoDiscountType", "%", "BogoDiscountFigure", 100, "BogoOddQtyDiscountPct", 10)
+        Sale("TA 10 3", "TB 4 1")
+        ' units by price: A A (buy) A (get, 100%) B (odd, 10% of 4)
+        Check("10.00/20.00 0.40/3.60")
+    End Sub
+
+    <Fact> Sub MixAndMatch_ThreeForTen_OverAListOfTwoColumns()
+        List(5, "mg,sg", "W", "M1,M2" & vbTab & "S1")
+        Promo(2, "ListID", 5, "MixAndMatchQty", 3, "TotalAmountAfterDiscount", 10)
+        Sale("TA 5 2 M1 S1", "TB 3 2 M2 S1", "TC 7 1 M1 S2")
+        ' A A B make the set (13 for 10: 3 off, shared 1.15 1.15 0.70); the other B is odd; C is not on the list
+        Check("2.30/7.70 0.70/5.30 0.00/7.00")
+    End Sub
+
+    <Fact> Sub QtyDiscount_UngroupedLeavesTheCheapestUnitsAtFullPrice_GroupedPricesAll()
+        Dim id = Promo(3, "BuyQty1", 3, "SellForAmount1", 4, "BuyQty2", 4, "SellForAmount2", 3)
+        Sale("TA 10 4", "TB 6 2")
+        ' ungrouped: four units at 3 (the four A, 40 -> 12), the two B stay at 6
+        Check("28.00/12.00 0.00/12.00")
+        SetPromo(id, "IsGrouped", 1)
+        ' grouped: all six at 3 = 18, i.e. 34 off 52 shared by unit price: 6.54 per A, 3.92 per B
+        Check("26.16/13.84 7.84/4.16")
+    End Sub
+
+    <Fact> Sub QtyDiscount_PercentForm_HighestTierReached()
+        Promo(3, "BogoDiscountType", "%", "BuyQty1", 2, "SellForAmount1", 10, "BuyQty2", 4, "SellForAmount2", 25)
+        Sale("TA 10 3", "TB 4 1")
+        Check("7.50/22.50 1.00/3.00")
+    End Sub
+
+    <Fact> Sub TotalReceipt_Dollars_Percent_BelowMinimum()
+        Dim id = Promo(4, "MinTotalReceiptAmount", 20, "TotalReceiptDiscountType", "$", "TotalReceiptDiscountFigure", 6)
+        Sale("TA 10 2", "TB 5 1")
+        ' 6 shared by unit price over 25: 2.40 2.40, the last takes 1.20
+        Check("4.80/15.20 1.20/3.80")
+        SetPromo(id, "TotalReceiptDiscountType", "%") : SetPromo(id, "TotalReceiptDiscountFigure", 10)
+        Check("2.00/18.00 0.50/4.50")
+        SetPromo(id, "MinTotalReceiptAmount", 30)
+        Check("0.00/20.00 0.00/5.00")
+    End Sub
+
+    <Fact> Sub Trip_SpendOnAllLines_DiscountOnTheTripList()
+        List(6, "upc", "W", "TC")
+        Promo(5, "TripAmount", 20, "TripDiscountType", "$", "TripFigure", 3, "TripListID", 6)
+        Sale("TA 10 2", "TC 4 2")
+        Check("0.00/20.00 3.00/5.00")
+    End Sub
+
+    <Fact> Sub Bracketed_HighestBracketReached()
+        Promo(6, "BracketAmount1", 10, "BracketPCT1", 5, "BracketAmount2", 30, "BracketPCT2", 10, "BracketAmount3", 50, "BracketPCT3", 20)
+        Sale("TA 10 3", "TB 5 1")
+        ' 35 reaches bracket 2: 10%
+        Check("3.00/27.00 0.50/4.50")
+    End Sub
+
+    <Fact> Sub Bag_ItemsNotOnABlackList()
+        List(7, "upc", "B", "TA")
+        Promo(7, "ItemsInBagListID", 7, "ItemsInBagDiscount", 25)
+        Sale("TA 10 1", "TB 8 2")
+        Check("0.00/10.00 4.00/12.00")
+    End Sub
+
+    <Fact> Sub Injection_RunsTheSettingsQueriesAndTagsTheLines()
+        Exec("insert into injection (injectionid, injectionname, query) values (5, 'two off B', @p0)",
+             "update postemp set discount=2,discountamount=2,subtotal=saleprice*quantity-2,autodiscountapplied=1 where upc=`TB`")
+        SetINI("POSCalcInjection", "5", True)
+        Promotions.injectionChecked = True
+        Dim id = Promo(8)
+        Sale("TA 10 1", "TB 8 1")
+        Check("0.00/10.00 2.00/6.00")
+        Assert.Equal($",{id} ,{id}", String.Join(" ", SQLWithResults($"select promotions from {Lines} order by id").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+    End Sub
+
+    <Fact> Sub DiscountTable_OnSalePercentByUpc()
+        Exec("insert into onsale (OnSaleType, OnSaleID, OnSaleMethod, OnSaleFigure, FromDate, ToDate, StoreID) values ('U', 'TD', 'percent', 25, @p0, @p1, 'zzzzz')", Today.AddDays(-1), Today.AddDays(1))
+        Promo(9)
+        Sale("TD 20 2", "TA 10 1")
+        Check("10.00/30.00 0.00/10.00")
+    End Sub
+
+    <Fact> Sub Bundle_EachBuyItemWithAGetItemCostsTheFigure()
+        List(10, "upc", "W", "TE") : List(11, "upc", "W", "TF")
+        Promo(10, "ListID", 10, "TripListID", 11, "BogoBuyQty", 1, "BogoGetQty", 1, "BogoDiscountType", "A", "BogoDiscountFigure", 20)
+        Sale("TE 15 2", "TF 10 3")
+        ' two bundles E+F (50 for 40): 10 off shared 3 3 2 2; the third F is in no bundle
+        Check("6.00/24.00 4.00/26.00")
+    End Sub
+
+    <Fact> Sub Markdown_WithoutCap_WithCap()
+        Dim id = Promo(11, "BogoDiscountType", "%", "BogoDiscountFigure", 10)
+        Sale("TA 10 2", "TB 5 1")
+        Check("2.00/18.00 0.50/4.50")
+        SetPromo(id, "BogoDiscountType", "$") : SetPromo(id, "BogoDiscountFigure", 4) : SetPromo(id, "BracketAmount6", 10)
+        ' 4 off each unit from the dearest until the cap of 10: 4 4 2
+        Check("8.00/12.00 2.00/3.00")
+    End Sub
+
+    <Fact> Sub Dynamic_KitAtAFixedPrice()
+        Exec("insert into promotiondynamic (id, kitid, upc) values (12, 'K1', 'TG')")
+        Exec("insert into promotiondynamic (id, kitid, upc) values (12, 'K2', 'TH')")
+        Exec("insert into PromotionListsHdr (id, listname) values (12, 'Combo')")
+        Promo(12, "ListID", 12, "BogoDiscountType", "$", "BogoDiscountFigure", 15)
+        Sale("TG 12 1", "TH 8 1", "TA 10 1")
+        ' the kit of G and H (20) for 15: 25% off each
+        Check("3.00/9.00 2.00/6.00 0.00/10.00")
+        Assert.Equal("Combo Combo ", String.Join(" ", SQLWithResults($"select promotions from {Lines} order by id").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+    End Sub
+End Class
