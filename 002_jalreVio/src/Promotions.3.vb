@@ -47,9 +47,9 @@ Partial Public Module Promotions
             ' units keep their price; they are merged back before the write.
             If QtyDiscRemainingQty > 0 Then
                 For i = 1 To QtyDiscRemainingQty
-                    Dim itemArray As Object() = IndivItems2(IndivItems2.Rows.Count - i).ItemArray
+                    Dim itemArray As Object() = IndivItems2(IndivItems2.Rows.Count - 1).ItemArray
                     IndivItems2COPY.Rows.Add(itemArray)
-                    IndivItems2.Rows.RemoveAt(IndivItems2.Rows.Count - i)
+                    IndivItems2.Rows.RemoveAt(IndivItems2.Rows.Count - 1)
                 Next
             End If
             Dim TotalSubtotal As Decimal
