@@ -56,7 +56,7 @@ Partial Public Module Promotions
             End Select
             Dim promoName As String = SQLWithResults($"select listname from promotionlistshdr with(nolock)where id={ID}", False, 500000, "", "", False, "", "")(0)(0)
             promoName = promoName.Replace("'", "''")
-            s = $"update {PosTemp} set discounttype='$',discount=saleprice * {discountFigure} / 100.00,promotions='{promoName}',subtotal=saleprice * quantity-discount " & vbCrLf &
+            s = $"update {PosTemp} set discounttype='$',discount=saleprice * {discountFigure} / 100.00,promotions='{promoName}',subtotal=saleprice * quantity-saleprice * {discountFigure} / 100.00 " & vbCrLf &
                 $"where id in({TruncateLastCharacters(excludeList, 1)})"
             SQLImmediate(s, True, 500000, "", "", False, "")
         Catch ex As Exception

@@ -141,7 +141,7 @@ From Promotions with (nolock) Where promotiontype = 8 and isActive=1
             ' Only lines with positive quantity that were discounted automatically are reset, so
             ' return lines keep their values. With CouponDisablesMixAndMatch "Y", couponed lines
             ' also keep their discount.
-            tp = $"update {PosTemp} set discount=0,Promotions='',discounttype='$',discountamount=0,autodiscountapplied=0 where autodiscountapplied=1 and quantity>0"
+            tp = $"update {PosTemp} set discount=0,Promotions='',discounttype='$',discountamount=0,autodiscountapplied=0,subtotal=saleprice*quantity where autodiscountapplied=1 and quantity>0"
             If CouponDisablesMixAndMatch = "Y" Then
                 tp &= vbCrLf & "and coupontype=''"
             End If
