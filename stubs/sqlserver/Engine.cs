@@ -119,6 +119,7 @@ public sealed partial class Engine
                     var near = Regex.Match(sql[Math.Min(errors[0].Offset, sql.Length)..], @"^\s*(\w+|\S)").Groups[1].Value;
                     throw new SqlErr(102, near == "" ? "Incorrect syntax near the end of the batch." : $"Incorrect syntax near '{near}'.");
                 }
+                if (script.Batches.Count > 1) throw new SqlErr(102, "Incorrect syntax near 'GO'.");
                 foreach (var b in script.Batches)
                     foreach (var st in b.Statements)
                         if (!f.Returned) Run(st, f);
