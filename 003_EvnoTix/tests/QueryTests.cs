@@ -35,7 +35,7 @@ public class QueryTests
     {
         var c = await Open(app);
         var page = await c.GetStringAsync($"/{app}/QueryData?id=1");
-        Assert.Contains("<td>rpBinPlacement</td>", page);
+        Assert.Contains(">rpBinPlacement</td>", page);
         foreach (Match m in Regex.Matches(page, "href=\"([^\"]+fileName=[^\"]+(csv|html))\""))
         {
             var r = await c.GetAsync(m.Groups[1].Value.Replace("&amp;", "&"));
