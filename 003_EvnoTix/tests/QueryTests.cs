@@ -22,10 +22,12 @@ public class QueryTests
     [InlineData("rpBinPlacement")]
     public async Task ListLinksOnlyAllowedQueries(string app)
     {
-        var page = await (await Open(app)).GetStringAsync($"/{app}/index");
-        Assert.Contains(">Apps</a>", page);
+        var c = await Open(app);
+        var page = await c.GetStringAsync($"/{app}/index");
         Assert.Contains("Unit costs", page);
         Assert.DoesNotContain(">Unit costs</a>", page);
+        var link = Regex.Match(page, "href=\"([^\"]+)\">Apps</a>").Groups[1].Value;
+        Assert.Contains(">rpBinPlacement</td>", await c.GetStringAsync(link));
     }
 
     [Theory]
@@ -55,6 +57,7 @@ public class QueryTests
         var page = await c.GetStringAsync(url);
         Assert.Contains("type=\"text\" name=\"QueryParameters[0].Value\"", page);
         Assert.Contains("type=\"date\" name=\"QueryParameters[1].Value\"", page);
+        Assert.Contains($"action=\"/{app}/QueryData\"", page);
         var r = await Web.Post(c, url, $"/{app}/QueryData",
             ("QueryParameters[0].QueryId", "2"), ("QueryParameters[0].Caption", "UPC starts with"), ("QueryParameters[0].Value", "1000"),
             ("QueryParameters[1].QueryId", "2"), ("QueryParameters[1].Caption", "Changed since"), ("QueryParameters[1].Value", "2026-03-01"));
