@@ -37,6 +37,7 @@ public class QueryTests
     {
         var c = await Open(app);
         var page = await c.GetStringAsync($"/{app}/QueryData?id=1");
+        Assert.Contains("<table class=\"table-notbordered table-borderedv table-borderedh\">", page);
         Assert.Contains(">rpBinPlacement</td>", page);
         foreach (Match m in Regex.Matches(page, "href=\"([^\"]+fileName=[^\"]+(csv|html))\""))
         {
