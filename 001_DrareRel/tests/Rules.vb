@@ -100,6 +100,10 @@ Public Class Rules
         Assert.Equal("036000291452", VerifyCheckDigit("036000291450"))
     End Sub
 
+    <Fact> Sub TruncateLast()
+        Assert.Equal({"ab", "a"}, {TruncateLastCharacters("abcd", 2), TruncateLastCharacters("a", 2)})
+    End Sub
+
     <Fact> Sub ImagesByColourAndUrl()
         Dim p = Db.Pics(), port = Db.FreePort()
         File.WriteAllText(p & "p" & T & "^red.jpg", "")
