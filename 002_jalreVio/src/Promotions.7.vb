@@ -11,6 +11,7 @@ Partial Public Module Promotions
     ''' </summary>
     Public Function GetOnSalePrice(dt As DataTable, Optional VCameFromPromotionsVB As Boolean = False) As String
         Discount = 0 ' reset
+        Excluded = False
         SalePrice = dt(0).Item("saleprice")
         NewSalePrice = dt(0).Item("saleprice")
         WD = "" ' WhyDiscounted 

@@ -151,7 +151,9 @@ From Promotions with (nolock) Where promotiontype = 8 and isActive=1
 Promotions=case when Promotions is null then '' else Promotions end,
 Season=case when Season Is null then '' else Season end"
             SQLImmediate(tp, True, 500000, "", "", False, "")
-            ' Subtotals are rebuilt after the reset so promotions start from undiscounted prices.
+            ' The reset above already put the subtotals back to price times quantity, so promotions start
+            ' from undiscounted prices. CalcSubTotals only touches lines still marked autodiscountapplied=1
+            ' (the couponed lines that CouponDisablesMixAndMatch kept).
             CalcSubTotals("")
             ExcludeTemp = GetTempTableName("PromotionTemp")
             isDoubleDip = False

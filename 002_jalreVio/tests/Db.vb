@@ -20,7 +20,7 @@ Public MustInherit Class PosTest
             Exec("delete from " & t)
         Next
         Exec("insert into rpproducts (productid, allowdiscount) values ('TP', 1)")
-        Promotions.CashierActivatedPromotions = "" : Promotions.UsePromotionsAdmin = "Y" : Promotions.Excluded = False : Promotions.injectionChecked = False
+        Promotions.CashierActivatedPromotions = "" : Promotions.UsePromotionsAdmin = "Y" : Promotions.injectionChecked = False
     End Sub
 
     Protected Shared Sub Exec(q As String, ParamArray v() As Object)

@@ -29,5 +29,9 @@ Public Class OnSaleTests
         OnSale("G", "M1", "percent", 30001)
         OnSale("U", "TA", "percent", 25)
         Assert.Equal("$ 0", Price())
+        ' the line handled after it keeps its own discount
+        Exec($"update {Lines} set upc='TB', mg='M2'")
+        OnSale("G", "M2", "percent", 10)
+        Assert.Equal("% 10", Price())
     End Sub
 End Class
