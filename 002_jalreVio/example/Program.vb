@@ -1,15 +1,22 @@
 ''' <summary>
-''' The point-of-sale program's part around the promotions: mono rppos7.exe SETTINGS.INI SALE.CSV [CUSTOMERID].
+''' The point-of-sale program's part around the promotions: mono rppos7.exe SETTINGS.INI SALE.CSV [CUSTOMERID] [ACTIVATED-IDS] [injection].
 ''' Its assembly name is rppos7, so CalcPromotions leaves the settings file to it.
 ''' SALE.CSV has a header line, then upc,productid,quantity,saleprice,mg per sale line.
+''' It sets the engine's switches as a point-of-sale program does: UsePromotionsAdmin and CouponDisablesMixAndMatch
+''' from the settings, the ids of the promotions the cashier activated (a comma list; empty for none), and whether
+''' the cashier checked injection.
 ''' </summary>
 Module Program
     Function Main(args As String()) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: mono rppos7.exe SETTINGS.INI SALE.CSV [CUSTOMERID]")
+            Console.Error.WriteLine("usage: mono rppos7.exe SETTINGS.INI SALE.CSV [CUSTOMERID] [ACTIVATED-IDS] [injection]")
             Return 1
         End If
         CreateINIFromCentral(args(0))
+        Promotions.UsePromotionsAdmin = GetFromINI("UsePromotionsAdmin")
+        Promotions.CouponDisablesMixAndMatch = GetFromINI("CouponDisablesMixAndMatch")
+        Promotions.CashierActivatedPromotions = If(args.Length > 3, args(3), "")
+        Promotions.injectionChecked = args.Length > 4 AndAlso args(4) = "injection"
         PosTemp = RENROZOTempDB & ".dbo.POSTemp"
         Exec("delete from " & PosTemp)
         For Each l In File.ReadAllLines(args(1)).Skip(1).Where(Function(x) x.Trim() <> "")
