@@ -66,6 +66,19 @@ Public Class Rules
         Assert.Contains("<td style=""text-align:right"">1</td><td>x</td>", w)
     End Sub
 
+    <Fact> Sub CsvFileWithoutCrLfInData()
+        Dim dt As New DataTable, f = Path.Combine(Db.Dir, "d" & T)
+        dt.Columns.Add("t", GetType(String)) : dt.Columns.Add("n", GetType(Decimal))
+        dt.Rows.Add("a" & vbCrLf & "b", 1.5D) : dt.Rows.Add("c", 2D)
+        SetINI("ExportRemoveCrLF", "D", True)
+        Try
+            DT2CSV(dt, f)
+        Finally
+            SetINI("ExportRemoveCrLF", "", True)
+        End Try
+        Assert.Equal("""ab"",1.5" & vbCrLf & """c"",2" & vbCrLf, File.ReadAllText(f & ".csv"))
+    End Sub
+
     <Fact> Sub Email2FromSettings()
         Dim att = Path.Combine(Db.Dir, "a2.txt")
         File.WriteAllText(att, "two")
