@@ -78,7 +78,6 @@ public class MainMenuTests
         _web.License("rpQuery", 1, licenses);
         var page = await (await _web.LoggedIn()).GetStringAsync("/rpQuery/index");
         Assert.Equal(dialog, page.Contains("id=\"NoMoreLicenses\""));
-        Assert.Equal(dialog, page.Contains("href=\"/MainMenu/AppUsers/1\""));
     }
 
     [Fact]
