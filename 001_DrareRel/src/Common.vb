@@ -447,7 +447,7 @@ Public Module Common
                                     xValue = row(i)
                                 End If
                                 If InStr(RemoveCrLf, "D", vbTextCompare) > 0 Then
-                                    csv.WriteField(xValue.ToString().Replace(vbCrLf, ""), isText)
+                                    csv.WriteField(CStr(xValue).Replace(vbCrLf, ""), isText)
                                 Else
                                     csv.WriteField(xValue, isText)
                                 End If

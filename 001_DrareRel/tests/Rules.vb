@@ -68,15 +68,15 @@ Public Class Rules
 
     <Fact> Sub CsvFileWithoutCrLfInData()
         Dim dt As New DataTable, f = Path.Combine(Db.Dir, "d" & T)
-        dt.Columns.Add("t", GetType(String)) : dt.Columns.Add("n", GetType(Decimal))
-        dt.Rows.Add("a" & vbCrLf & "b", 1.5D) : dt.Rows.Add("c", 2D)
+        dt.Columns.Add("t", GetType(String)) : dt.Columns.Add("n", GetType(Decimal)) : dt.Columns.Add("d", GetType(Date))
+        dt.Rows.Add("a" & vbCrLf & "b", 1.5D, #3/4/2026#) : dt.Rows.Add("c", 2D, #3/4/2026 13:05#)
         SetINI("ExportRemoveCrLF", "D", True)
         Try
             DT2CSV(dt, f)
         Finally
             SetINI("ExportRemoveCrLF", "", True)
         End Try
-        Assert.Equal("""ab"",1.5" & vbCrLf & """c"",2" & vbCrLf, File.ReadAllText(f & ".csv"))
+        Assert.Equal("""ab"",1.5,03/04/2026" & vbCrLf & """c"",2,03/04/2026 13:05:00" & vbCrLf, File.ReadAllText(f & ".csv"))
     End Sub
 
     <Fact> Sub Email2FromSettings()
