@@ -142,7 +142,7 @@ Public Module Common
 
     Public ExportWithHeaders As Boolean = True
 
-    Public Function SQLWithResults(x As String, Optional ByVal keepAlive As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional ByVal vThreaded As Boolean = False, Optional vTag As String = "", Optional vTag2 As String = "") As DataTable
+    Public Function SQLWithResults(x As String, Optional ByVal keepAlive As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional ByVal vThreaded As Boolean = False, Optional vTag As String = "", Optional vTag2 As String = "", Optional vParameters As SqlParameter() = Nothing) As DataTable
         Dim dt As DataTable = Nothing
 
         x = Trim(x)
@@ -198,6 +198,7 @@ Public Module Common
         sqlCommand.CommandTimeout = 120
         SQLdapter = New SqlDataAdapter(sqlCommand)
         sqlCommand.CommandType = CommandType.Text
+        If vParameters IsNot Nothing Then sqlCommand.Parameters.AddRange(vParameters)
         If vTimeOut <> 500000 Then sqlCommand.CommandTimeout = vTimeOut Else sqlCommand.CommandTimeout = 100000
         xcounter = 0
         While xcounter < 9

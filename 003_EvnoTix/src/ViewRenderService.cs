@@ -54,7 +54,7 @@ namespace EvnoTix
 
                 if (viewResult.View == null)
                 {
-                    throw new ArgumentNullException($"{viewName} does not match any available view");
+                    throw new ArgumentException($"{viewName} does not match any available view", nameof(viewName));
                 }
 
                 // The model is set without type metadata, and model state starts empty.

@@ -66,6 +66,10 @@ public class QueryTests
         Assert.Contains("100000000028", page);
         Assert.DoesNotContain("100000000011", page);
         Assert.DoesNotContain("200000000010", page);
+        Common.SQLImmediate("if not exists (select * from rpqueries where QueryID = 91) insert into rpqueries (QueryID, QueryName, Query, TempTable, AppendToQry, WebSuite) values (91, 'Users of a type', 'select usercode from rpusers where employeetype = /^Employee type^/', '', '', 1)");
+        Common.SQLImmediate("if not exists (select * from QuerySecurity where queryid = 91) insert into QuerySecurity (usercode, queryid, Rights) values ('MGR', 91, 'A')");
+        r = await Web.Post(c, $"/{app}/QueryData?id=91", $"/{app}/QueryData", ("QueryParameters[0].QueryId", "91"), ("QueryParameters[0].Caption", "Employee type"), ("QueryParameters[0].Value", "MGR"));
+        Assert.Contains(">demo</td>", await r.Content.ReadAsStringAsync());
     }
 
     [Theory]

@@ -219,11 +219,11 @@ namespace EvnoTix.Controllers
                     qry += $@" 
                                     
     select * from " + dt.Rows[0]["TempTable"].ToString() + " " + dt.Rows[0]["AppendToQry"].ToString();
-                    dataTable = _RENROZOData.SQLWithResults(qry);
+                    dataTable = _RENROZOData.SQLWithResults(qry, prms);
                 }
                 else
                 {
-                    dataTable = _RENROZOData.SQLWithResults(qry);
+                    dataTable = _RENROZOData.SQLWithResults(qry, prms);
                 }
 
                 if (dataTable == null)
@@ -273,7 +273,8 @@ namespace EvnoTix.Controllers
         {
             foreach (RpQueryParameter param in parameters)
             {
-                query = query.Replace(param.Placeholder, param.Value);
+                // inside a quoted literal the marker becomes '+@name+', so the literal's text joins the value
+                query = Regex.Replace(query, Regex.Escape(param.Placeholder), m => query.Substring(0, m.Index).Count(c => c == '\'') % 2 == 1 ? "'+" + param.ParameterName + "+'" : param.ParameterName);
             }
             return query;
         }

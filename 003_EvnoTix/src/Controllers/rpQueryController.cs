@@ -215,11 +215,11 @@ namespace EvnoTix.Controllers
           query += @" 
                                     
     select * from " + qry.Rows[0]["TempTable"].ToString() + @" " + qry.Rows[0]["AppendToQry"].ToString();
-          dt = this._RENROZOData.SQLWithResults(query, false);
+          dt = this._RENROZOData.SQLWithResults(query, parameters);
         }
         else
         {
-          dt = this._RENROZOData.SQLWithResults(query, false);
+          dt = this._RENROZOData.SQLWithResults(query, parameters);
         }
 
         if (dt == null)
@@ -270,7 +270,8 @@ namespace EvnoTix.Controllers
     {
       foreach (var parameter in parameters)
       {
-        query = query.Replace(parameter.Placeholder, parameter.Value);
+        // inside a quoted literal the marker becomes '+@name+', so the literal's text joins the value
+        query = Regex.Replace(query, Regex.Escape(parameter.Placeholder), m => query.Substring(0, m.Index).Count(c => c == '\'') % 2 == 1 ? "'+" + parameter.ParameterName + "+'" : parameter.ParameterName);
       }
       return query;
     }

@@ -1,5 +1,9 @@
+using System.Collections.Generic;
 using System.Data;
+using System.Data.SqlClient;
+using System.Linq;
 using DrareRel;
+using EvnoTix.Models.VRPDB;
 
 namespace EvnoTix.Data
 {
@@ -11,6 +15,14 @@ namespace EvnoTix.Data
         public DataTable SQLWithResults(string sql, bool keepAlive = false)
         {
             return Common.SQLWithResults(sql, keepAlive);
+        }
+
+        /// <summary>
+        /// Runs sql with each parameter's Value, as text, under its ParameterName.
+        /// </summary>
+        public DataTable SQLWithResults(string sql, List<RpQueryParameter> parameters)
+        {
+            return Common.SQLWithResults(sql, vParameters: parameters.Select(p => new SqlParameter(p.ParameterName, p.Value ?? "")).ToArray());
         }
 
         public string SQLImmediate(string sql, bool leaveOpen = false)

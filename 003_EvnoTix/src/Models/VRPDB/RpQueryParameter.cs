@@ -42,5 +42,10 @@ namespace EvnoTix.Models.VRPDB
         return _name;
       }
     }
+
+    /// <summary>
+    /// The SQL parameter that carries Value where the marker stood.
+    /// </summary>
+    public string ParameterName => "@QueryParameter" + Id;
   }
 }
