@@ -78,6 +78,7 @@ Public Module Common
                 If xStart <> 0 Then
                     xStart += 2
                     Dim xEnd As Integer = InStr(xStart, iniLine, vbCrLf, vbTextCompare)
+                    If xEnd = 0 Then xEnd = Len(iniLine) + 1
                     xValue = Trim(Mid(iniLine, xStart + Len(x1) + 1, xEnd - xStart - Len(x1) - 1))
                 Else
                     xValue = ""
@@ -114,7 +115,7 @@ Public Module Common
             End If
             q = "DECLARE @Return_Value Int, @RecNo bigint" & vbCrLf
             q &= "EXEC  GetRecNo" & vbCrLf
-            q &= "        @Store = '" & StoreNo & "'," & vbCrLf
+            q &= "        @Store = '" & vStoreID & "'," & vbCrLf
             q &= "        @Register = '" & xReg & "'," & vbCrLf
             q &= "        @RecNo =@RecNo output" & vbCrLf
             q &= "        Select @RecNo"
@@ -153,7 +154,7 @@ Public Module Common
         End While
         x = x.Replace(vbCrLf & " GO", vbCrLf & "go")
 
-        While (RENROZORight(x, 2) = "GO" Or RENROZORight(x, 2) = vbCrLf)
+        While (RENROZORight(" " & x, 3).Trim() = "GO" Or RENROZORight(x, 2) = vbCrLf)
             x = TruncateLastCharacters(x, 2)
         End While
 
@@ -211,6 +212,7 @@ Public Module Common
                                                                 SQLdapter.Fill(dt)
                                                             Catch ex As Exception
                                                                 SQLRes = ex.Message
+                                                                Throw
                                                             End Try
                                                         End Sub)
                     Dim sw As System.Diagnostics.Stopwatch = New Stopwatch
@@ -219,6 +221,7 @@ Public Module Common
                         Thread.Sleep(100)
                     End While
                     sw.Stop()
+                    If Not SdaTask.IsCompleted Then sqlCommand.Cancel() : SpinWait.SpinUntil(Function() SdaTask.IsCompleted)
                     If SdaTask.IsFaulted Then Throw New Exception(SQLRes)
                 End If
                 BoundAdapter = New SqlDataAdapter(sqlCommand)
@@ -270,7 +273,7 @@ Public Module Common
             x = TruncateLastCharacters(x, 2)
         End While
 
-        If RENROZORight(x, 2) = "GO" Then x = TruncateLastCharacters(x, 2)
+        If RENROZORight(" " & x, 3).Trim() = "GO" Then x = TruncateLastCharacters(x, 2)
 
         Dim Arr() As String = x.Split({vbCrLf & "go" & vbCrLf}, StringSplitOptions.None)
         For i As Integer = 0 To Arr.Count - 1
@@ -325,6 +328,7 @@ Public Module Common
                                                                     Catch ex As Exception
                                                                         xRes = ex.Message
                                                                         SQLRes = xRes
+                                                                        Throw
                                                                     End Try
                                                                 End Sub)
                             Dim sw As System.Diagnostics.Stopwatch = New Stopwatch
@@ -333,6 +337,7 @@ Public Module Common
                                 Thread.Sleep(100)
                             End While
                             sw.Stop()
+                            If Not SdaTask.IsCompleted Then sqlCommand.Cancel() : SpinWait.SpinUntil(Function() SdaTask.IsCompleted)
                             If SdaTask.IsFaulted Then Throw New Exception(xRes)
                         End If
                         SQLImmediate = ""
@@ -400,6 +405,8 @@ Public Module Common
             xTable &= vbCrLf & "use " & ODBCDataBase
             xTable &= vbCrLf + "go"
             SQLImmediate(xTable, True)
+        Else
+            SQLImmediate("use " & ODBCDataBase, True)
         End If
     End Sub
 
@@ -459,7 +466,7 @@ Public Module Common
                     End Using
                 End Using
             Catch ex As Exception
-
+                errormsg = ex.Message
             End Try
             RecordActivity("Export", fileName, fileName, "Websuite", 0, errormsg)
 
@@ -657,6 +664,7 @@ Public Module Common
             Catch ex As Exception
 
             End Try
+            xCnn.Dispose()
             DateFormat = GetGlobalSetup("DateFormat")
             linkid = StoreNo & "/" & CashRegisterNo
         End If
@@ -1083,6 +1091,7 @@ Public Module Common
             mail.Dispose()
             If vAttachedFile <> "" Then attachment.Dispose()
         Catch ex As Exception
+            mail.Dispose()
             EmailError = ex.Message
             SQLImmediate("insert into activitylog values('" & StoreNo & "','" & CashRegisterNo & "','Email',getdate(),'Failed Email','" & vUser & "','','drarerel Email',0,'" & EmailError.Replace("'", "`") & "',dbo.gettrpserno('" & StoreNo & "'))", True)
             Return False
@@ -1157,6 +1166,7 @@ Public Module Common
             smtp.Send(mail)
             mail.Dispose()
         Catch ex As Exception
+            mail.Dispose()
             EmailError = ex.Message
             SQLImmediate("insert into activitylog values('" & StoreNo & "','" & CashRegisterNo & "','Email',getdate(),'Failed Email','" & vUser & "','','drarerel Email',0,'" & EmailError.Replace("'", "`") & "',dbo.gettrpserno('" & StoreNo & "'))", True)
             Return False
@@ -1170,12 +1180,12 @@ Public Module Common
         Dim jj As Boolean = False
         Dim dt As DataTable = SQLWithResults("DECLARE @return_value int," & vbCrLf & "@Description varchar(100)," & vbCrLf & "@Rights varchar(1)" & vbCrLf &
         "EXEC @return_value = [dbo].[SecurityClear]" & vbCrLf &
-        "@Module = N'" & vFunction & "'," & vbCrLf &
-        "@UserCode = N'" + vUserCode + "'," & vbCrLf &
+        "@Module = @vFunction," & vbCrLf &
+        "@UserCode = @vUserCode," & vbCrLf &
         "@Description = @Description OUTPUT," & vbCrLf &
         "@Rights = @Rights OUTPUT" & vbCrLf &
         "SELECT @Description as N'@Description'," & vbCrLf &
-        "@Rights as N'@Rights'", True)
+        "@Rights as N'@Rights'", True, vParameters:={New SqlParameter("@vFunction", vFunction), New SqlParameter("@vUserCode", vUserCode)})
         If IsDBNull(dt.Rows(0)("@rights")) Then
             jj = False
         Else
@@ -1269,7 +1279,6 @@ Public Module Common
                 xfn = GetFromINI("WebPicFolder")
                 If RENROZORight(xfn, 1) <> "\" Then
                     xfn &= "\"
-                    If InStr(xfn, " ", vbTextCompare) <> 0 Then xfn = """" & xfn & """"
                 End If
                 xfn &= dt.Rows(0)(0)
                 If Not File.Exists(xfn) Then

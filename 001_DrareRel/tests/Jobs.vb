@@ -33,6 +33,7 @@ Public Class Jobs
             Dim a = f()
             Assert.True(a > 0 AndAlso f() > a)
         Next
+        Assert.Equal(1, FindRecNo("s" & T))
     End Sub
 
     Friend Shared Function Tbl() As DataTable
@@ -46,6 +47,9 @@ Public Class Jobs
         DT2CSV(dt, f, True)
         Assert.Equal("a,b" & vbCrLf & "1,""x""" & vbCrLf & "2,""y""" & vbCrLf, File.ReadAllText(f & ".csv"))
         Assert.Equal(1, CInt(Db.One("select count(*) from activitylog where action='Export' and oldvalue='" & f & ".csv'")))
+        Dim bad = Path.Combine(Db.Dir, "no" & T, "e")
+        DT2CSV(dt, bad, True)
+        Assert.Contains("no" & T, CStr(Db.One("select notes from activitylog where action='Export' and oldvalue='" & bad & ".csv'")))
         Assert.Equal("""a"",""b""" & vbCrLf & "1,""x""" & vbCrLf & "2,""y""" & vbCrLf, DT2CSV(dt, True))
         Assert.Equal("a" & vbTab & "b~t" & vbCrLf & "1" & vbTab & "x" & vbCrLf & "2" & vbTab & "y" & vbCrLf, DT2Tab(dt, True))
     End Sub
@@ -74,8 +78,8 @@ Public Class Jobs
     <Fact> Sub Rights()
         Db.Exec("insert into rpusers values('a" & T & "','m" & T & "')" & vbCrLf & "insert into rpusers values('b" & T & "','n" & T & "')" & vbCrLf &
                 "insert into security values('f" & T & "','m" & T & "','Allowed','')" & vbCrLf & "insert into security values('f" & T & "','n" & T & "','No','')" & vbCrLf &
-                "insert into security values('ShowCost','m" & T & "','Allowed','')")
-        Assert.Equal({True, False, False, True, False}, {IsSecurityOK("f" & T, "a" & T), IsSecurityOK("f" & T, "b" & T), IsSecurityOK("f" & T, "c" & T), IsShowCost("a" & T), IsShowCost("b" & T)})
+                "insert into security values('ShowCost','m" & T & "','Allowed','')" & vbCrLf & "insert into security values('it''s" & T & "','m" & T & "','Allowed','')")
+        Assert.Equal({True, False, False, True, False, True}, {IsSecurityOK("f" & T, "a" & T), IsSecurityOK("f" & T, "b" & T), IsSecurityOK("f" & T, "c" & T), IsShowCost("a" & T), IsShowCost("b" & T), IsSecurityOK("it's" & T, "a" & T)})
     End Sub
 
     <Fact> Sub Activity()

@@ -35,7 +35,9 @@ Public Class Rules
         Assert.Null(SQLWithResults("select * from nosuch" & T))
         Assert.Contains("nosuch" & T, SQLRes)
         Assert.Contains("nosuch" & T, SQLImmediate("delete from nosuch" & T))
-        Assert.Equal(2, CInt(Db.One("select count(*) from sqlerrors where query like '%nosuch" & T & "%' and errortext like '%nosuch" & T & "%'")))
+        Assert.Null(SQLWithResults("select * from nosuch" & T, vThreaded:=True))
+        Assert.Contains("nosuch" & T, SQLImmediate("delete from nosuch" & T, vThreaded:=True))
+        Assert.Equal(4, CInt(Db.One("select count(*) from sqlerrors where query like '%nosuch" & T & "%' and errortext like '%nosuch" & T & "%'")))
     End Sub
 
     <Fact> Sub DelTempDropsTables()
@@ -132,5 +134,14 @@ Public Class Rules
             Assert.Equal({p & "p" & T & "^red.jpg", p & "u" & T & "^blue.jpg"}, {GetImageFileName("p" & T, "red"), GetImageFileName("u" & T, "blue")})
         End Using
         Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(p & "u" & T & "^blue.jpg"))
+        Dim w = Path.Combine(Db.Dir, "web pics") ' the file is named the Windows way, "web pics\w.jpg", on Linux
+        File.WriteAllText(w & "\w" & T & ".jpg", "")
+        Db.Exec("insert into webproducts values(" & CInt("&H" & T) & ",'w" & T & "')" & vbCrLf & "insert into webimages values(" & CInt("&H" & T) & ",'w" & T & ".jpg',0)")
+        SetINI("WebPicFolder", w, True) : SetINI("DisplayWebImage", "Y", True)
+        Try
+            Assert.Equal(w & "\w" & T & ".jpg", GetImageFileName("w" & T, ""))
+        Finally
+            SetINI("DisplayWebImage", "", True)
+        End Try
     End Sub
 End Class
