@@ -77,13 +77,14 @@ Partial Public Module Promotions
             For i As Integer = 0 To dt.Rows.Count - 1
                 If dt(i)("BuyGetOrOdd") = "G" Then
                     If r("BogoDiscountType") = "$" Then
+                        dt(i)("discounttype") = "$"
                         If discountcount = 1 Then
                             ' multiplyBy / BogoGetQty is the number of complete sets; e.g. a 5.00
                             ' figure over 2 sets gives 10.00 in total.
                             dt(i)("discount") = (dt(i)("discount") + (r("bogodiscountfigure") * (multiplyBy / r("BogoGetQty")))) - calctotaldiscount
                             calctotaldiscount = 0
                         Else
-                            Dim totaldiscountget As Decimal = ((dt(i)("subtotal") / howmanytobuy) * (r("bogodiscountfigure") * (multiplyBy / r("BogoGetQty"))))
+                            Dim totaldiscountget As Decimal = ((dt(i)("subtotal") / dt(i)("quantity") / howmanytobuy) * (r("bogodiscountfigure") * (multiplyBy / r("BogoGetQty"))))
                             ' Shares are rounded to cents before they are added, so the running
                             ' total matches what is stored.
                             dt(i)("discount") += totaldiscountget.ToString("F2")
@@ -111,7 +112,7 @@ Partial Public Module Promotions
         from {PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {temppromotable} group by id,discounttype) b 
-            where a.id=b.id and not a.Promotions like '%,{promoid}%'"
+            where a.id=b.id and not concat(a.Promotions,',') like '%,{promoid},%'"
             SQLImmediate(t)
             CalcSubTotals("Bogo")
             Return ""
@@ -174,7 +175,7 @@ Partial Public Module Promotions
                         calcdiscount = Discountleft - calculatetotaldiscount
                         calculatetotaldiscount = 0
                     Else
-                        calcdiscount = (dt(i)("subtotal") / ActualTotal) * Discountleft
+                        calcdiscount = (dt(i)("subtotal") / dt(i)("quantity") / ActualTotal) * Discountleft
                         calculatetotaldiscount += calcdiscount.ToString("F2")
                     End If
                     dt(i)("discount") += calcdiscount.ToString("F2")
@@ -190,7 +191,7 @@ Partial Public Module Promotions
         update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{promoid}') from {PosTemp} a,
 (select id,discounttype,sum(discount) as discount 
 from {temppromotable} group by id,discounttype) b 
-where a.id=b.id and not a.Promotions like '%,{promoid}%'"
+where a.id=b.id and not concat(a.Promotions,',') like '%,{promoid},%'"
 
             SQLImmediate(t)
             CalcSubTotals("Mix and Match")
@@ -248,7 +249,7 @@ where a.id=b.id and not a.Promotions like '%,{promoid}%'"
 a.Promotions=concat(a.Promotions,',','{promoid}') from {PosTemp} a,
 (select id,saleprice,discounttype,sum(discount) as discount 
 from {temppromotable} group by id,discounttype,saleprice) b 
-where a.id=b.id and not a.Promotions like '%,{promoid}%'"
+where a.id=b.id and not concat(a.Promotions,',') like '%,{promoid},%'"
             SQLImmediate(t)
             CalcSubTotals("Qty Discount")
             Return ""

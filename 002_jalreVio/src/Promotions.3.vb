@@ -85,7 +85,7 @@ Partial Public Module Promotions
                         itemDiscount = TDiscount - TotalSubtotal
                         TotalSubtotal = 0
                     Else
-                        itemDiscount = IndivItems2(i)!subtotal / updatedTotalItemSubTotal * TDiscount
+                        itemDiscount = IndivItems2(i)!subtotal / IndivItems2(i)!quantity / updatedTotalItemSubTotal * TDiscount
                         TotalSubtotal += itemDiscount.ToString("F2")
                     End If
                     IndivItems2(i)!discount += itemDiscount.ToString("F2")
@@ -107,7 +107,7 @@ Partial Public Module Promotions
 a.Promotions=concat(a.Promotions,',','{Replace(r!id.ToString(), "'", "''")}') from {PosTemp} a,
 (select id,saleprice,discounttype,sum(discount) as discount 
 from {TempTable} group by id,discounttype,saleprice) b 
-where a.id=b.id and not a.Promotions like '%,{Replace(r!id.ToString(), "'", "''")}%'"
+where a.id=b.id and not concat(a.Promotions,',') like '%,{Replace(r!id.ToString(), "'", "''")},%'"
             SQLImmediate(CreateTempTableQuery, True, 500000, "", "", False, "")
             ' Subtotals are recomputed only after the discounts are written to PosTemp.
             CalcSubTotals("Qty Discount")
@@ -240,7 +240,7 @@ where a.id=b.id and not a.Promotions like '%,{Replace(r!id.ToString(), "'", "''"
                             itemDiscount = TotalDiscount - TotalSubtotal2
                             TotalSubtotal2 = 0
                         Else
-                            itemDiscount = IndivItems2(i)!subtotal / TotalSubtotal * TotalDiscount
+                            itemDiscount = IndivItems2(i)!subtotal / IndivItems2(i)!quantity / TotalSubtotal * TotalDiscount
                             TotalSubtotal2 += itemDiscount.ToString("F2")
                         End If
                         IndivItems2(i)!discount += itemDiscount.ToString("F2")
@@ -257,7 +257,7 @@ where a.id=b.id and not a.Promotions like '%,{Replace(r!id.ToString(), "'", "''"
         from {PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {TempTable} group by id,discounttype) b 
-            where a.id=b.id and not a.Promotions like '%,{Replace(r!id.ToString(), "'", "''")}%'"
+            where a.id=b.id and not concat(a.Promotions,',') like '%,{Replace(r!id.ToString(), "'", "''")},%'"
             End If
             ' Still empty when the minimum is not reached, so nothing is written and subtotals are
             ' left alone.

@@ -55,6 +55,7 @@ Partial Module Promotions
                 Next
             Next
             dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True, 500000, "", "", False, "", "")
+            If dt.Rows.Count = 0 Then Return ""
             tq = 0
 
             tripqty = 0
@@ -84,7 +85,7 @@ Partial Module Promotions
                             tripamount = tripamt - tripadjDecimal
                             tripadjDecimal = 0
                         Else
-                            tripamount = dt(i)!subtotal / tq * tripamt
+                            tripamount = dt(i)!subtotal / dt(i)!quantity / tq * tripamt
                             ' The share is rounded to cents through the F2 string before it is
                             ' accumulated, so the remainder matches the amounts actually stored.
                             tripadjDecimal += CDec(tripamount).ToString("F2")
@@ -111,7 +112,7 @@ Partial Module Promotions
         update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{r!id}') from {Common.PosTemp} a,
 (select id,discounttype,sum(discount) as discount 
 from {TempTableName} group by id,discounttype) b 
-where a.id=b.id and not a.Promotions like '%,{r!id}%'"
+where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
 
 
                 Common.SQLImmediate(SQL, True, 500000, "", "", False, "")
@@ -161,7 +162,7 @@ where a.id=b.id and not a.Promotions like '%,{r!id}%'"
         from {Common.PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {TempTableName} group by id,discounttype) b 
-            where a.id=b.id and not a.Promotions like '%,{r!id}%'"
+            where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             ' When no bracket is reached, nothing is written back and subtotals are left as they
             ' are.
             If tpct <> 0 Then
@@ -212,7 +213,7 @@ where a.id=b.id and not a.Promotions like '%,{r!id}%'"
             from {Common.PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {TempTableName} group by id,discounttype) b 
-            where a.id=b.id and not a.Promotions like '%,{r!id}%'"
+            where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             Common.SQLImmediate(sql, True, 500000, "", "", False, "")
             CalcSubTotals("Bag")
             Return ""
@@ -279,7 +280,7 @@ where a.id=b.id and not a.Promotions like '%,{r!id}%'"
         from {Common.PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {TempTableName} group by id,discounttype) b 
-            where a.id=b.id and not a.Promotions like '%,{r!id}%' and b.discount<>0 "
+            where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%' and b.discount<>0 "
             Common.SQLImmediate(sql, True, 500000, "", "", False, "")
             CalcSubTotals("Disc Table")
             Return ""

@@ -172,9 +172,9 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
             Next
 
             ' Keep only as many bundles as the side with fewer bundles can fill completely,
-            ' dropping a short last bundle. When both sides have the same count, the get
-            ' side's last bundle decides. Example: a buy side of 3 bundles with the last one
-            ' short and a get side of 4 bundles gives max 2.
+            ' dropping a short last bundle. When both sides have the same count, a short last
+            ' bundle on either side is dropped. Example: a buy side of 3 bundles with the last
+            ' one short and a get side of 4 bundles gives max 2.
             Dim max As Integer
             If newbundleid < newtripid Then
                 If itz = BogoBuyQty Then
@@ -189,6 +189,7 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
                     max = newtripid - 1
                 End If
             End If
+            If newbundleid = newtripid And itz <> BogoBuyQty Then max = newbundleid - 1
 
             ' Trim both sides to the same number of bundles. When max is 0 every row is kept.
             If max <> 0 Then
@@ -243,7 +244,7 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
                     Else
                         ' The share follows this row's subtotal over acum. With Bundlevalue 10
                         ' and acum 30, a subtotal of 12 gives 4.00.
-                        itemr = bundleitems(bb).Item("subtotal") / acum * Bundlevalue
+                        itemr = bundleitems(bb).Item("subtotal") / bundleitems(bb).Item("quantity") / acum * Bundlevalue
                         acumdiscount = CDbl(acumdiscount) + CDbl(itemr.ToString("F2"))
                     End If
                     bundleitems(bb).Item("discount") = (bundleitems(bb).Item("discount") * 1.0) + itemr.ToString("F2")
@@ -262,7 +263,7 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
                         itemr = CDec((Bundlevalue - acumdiscount).ToString("F2"))
                         acumdiscount = 0
                     Else
-                        itemr = triplistitems(bb).Item("subtotal") / acum * Bundlevalue
+                        itemr = triplistitems(bb).Item("subtotal") / triplistitems(bb).Item("quantity") / acum * Bundlevalue
                         acumdiscount = CDbl(acumdiscount) + CDbl(itemr.ToString("F2"))
                     End If
                     triplistitems(bb).Item("discount") = (triplistitems(bb).Item("discount") * 1.0) + itemr.ToString("F2")
@@ -288,7 +289,7 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
         from {PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {tempTable} group by id,discounttype) b 
-            where a.id=b.id and not a.Promotions like '%,{r("id")}%'"
+            where a.id=b.id and not concat(a.Promotions,',') like '%,{r("id")},%'"
             SQLImmediate(result)
             CalcSubTotals("Bundle")
             Return ""
@@ -343,10 +344,10 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
             'calculate the discounts
             Dim accumdiscount As Decimal = 0
             For b = 0 To BundleItems.Rows.Count - 1
-                ' "A" sets the discount so the line comes to the figure. "$" and "%" add to
-                ' the line's existing discount.
+                ' Each type gives the line's whole discount: its existing discount plus this
+                ' markdown. "A" makes the line come to the figure.
                 If BogoDiscountType = "A" Then
-                    bogodiscountfigure = BundleItems(b).Item("subtotal") - r("BogoDiscountFigure")
+                    bogodiscountfigure = BundleItems(b).Item("discount") + BundleItems(b).Item("subtotal") - r("BogoDiscountFigure")
                 End If
                 If BogoDiscountType = "$" Then
                     bogodiscountfigure = r("BogoDiscountFigure")
@@ -366,11 +367,12 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
                     ' discount. The first line that would pass the cap gets only the remaining
                     ' amount and the loop stops, leaving later lines untouched. Example: with
                     ' a cap of 10, lines worth 6 and then 5 get 6 and 4.
-                    If accumdiscount + BundleItems(b).Item("discount") + bogodiscountfigure <= r("bracketamount6") Then
-                        BundleItems(b).Item("discount") = BundleItems(b).Item("discount") + bogodiscountfigure
-                        If r("bracketamount6") > 0 Then accumdiscount = accumdiscount + BundleItems(b).Item("discount")
+                    If accumdiscount + bogodiscountfigure - BundleItems(b).Item("discount") <= r("bracketamount6") Then
+                        If r("bracketamount6") > 0 Then accumdiscount = accumdiscount + bogodiscountfigure - BundleItems(b).Item("discount")
+                        BundleItems(b).Item("discount") = bogodiscountfigure
                     Else
                         BundleItems(b).Item("discount") += (r("bracketamount6") - accumdiscount)
+                        BundleItems(b).Item("discounttype") = "$"
                         Exit For
                     End If
                 End If
@@ -382,7 +384,7 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
                     update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{r("id")}') from {PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {tempTable} group by id,discounttype) b 
-            where a.id=b.id and not a.Promotions like '%,{r("id")}%'"
+            where a.id=b.id and not concat(a.Promotions,',') like '%,{r("id")},%'"
             SQLImmediate(result)
             CalcSubTotals("Criteria Based")
             Return ""

@@ -41,9 +41,9 @@ Partial Public Module Promotions
                 Case "A" 'dollars off
                     If nPrice > r("bogodiscountfigure") Then
                         ' This is the percent taken off each bundle line. With lines totalling
-                        ' 20.00 and a figure of 5, it gives 100 - 25 = 75. If the total does not
-                        ' exceed the figure, it stays 0, which also avoids dividing by zero.
-                        discountFigure = 100 - ((r("bogodiscountfigure") * 100) / nPrice)
+                        ' 20.00 and a figure of 5, it gives 25. If the total does not exceed the
+                        ' figure, it stays 0, which also avoids dividing by zero.
+                        discountFigure = (r("bogodiscountfigure") * 100) / nPrice
                     End If
                 Case "$" 'fixed price
                     If nPrice > r("bogodiscountfigure") Then

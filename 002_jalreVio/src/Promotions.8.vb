@@ -32,15 +32,15 @@ Partial Public Module Promotions
 
                 Query = Replace(Query, "`", "'")
                 Query = Replace(Query, "postemp", PosTemp)
-                Query = Replace(Query, "storeno", "'" & StoreNo & "'")
                 Query = Replace(Query, "^storeno^", StoreNo)
+                Query = Replace(Query, "storeno", "'" & StoreNo & "'")
                 Query = Replace(Query, "^storeID^", StoreNo)
                 Query = Replace(Query, "^Register^", CashRegisterNo)
                 If Query = "" Then GoTo Skipinjection
                 Query = Replace(Query, "serianno", "id")
                 Query = Replace(Query, "maingroup", "mg")
-                Query = Replace(Query, "subgroup", "sg")
                 Query = Replace(Query, "subsubgroup", "ssg")
+                Query = Replace(Query, "subgroup", "sg")
                 Query = Replace(Query, "serianno", "id")
                 result = SQLImmediate(Query, True)
                 If result <> "" Then Return "Injection Error"
@@ -52,7 +52,7 @@ Partial Public Module Promotions
                 End If
                 WhyDisc("injected rule " & POSCalcInjection)
                 If Not r1 Is Nothing Then
-                    Query = $"update {PosTemp} set promotions=concat(promotions,',{r1("id")}') where not promotions like '%,{r1("id")}%'"
+                    Query = $"update {PosTemp} set promotions=concat(promotions,',{r1("id")}') where not concat(promotions,',') like '%,{r1("id")},%'"
                     SQLImmediate(Query, True)
                 End If
             End If
@@ -83,7 +83,7 @@ And (Stores='' or Stores like ('%{StoreNo}%'))"
                 Q += vbCrLf & "and birthmonth<>1"
             Else
                 Dim BirthDate As Date = dtCust(0)("birthday")
-                Q += vbCrLf & $"and not (birthday='1/1/1900' and '{dtCust(0)("birthday")}'<>convert(date,getdate()))"
+                Q += vbCrLf & $"and not (birthday=1 and ({BirthDate:MM}<>datepart(month,getdate()) or {BirthDate:dd}<>datepart(day,getdate())))"
                 Q += vbCrLf & $"and not (birthmonth=1 and {BirthDate:MM}<>datepart(month,getdate()))"
             End If
             If dtCust(0)("custclass") = "" Then dtCust(0)("custclass") = "(empty)"

@@ -89,7 +89,7 @@ from promotions with (nolock)
                     tp &= vbCrLf & "and birthmonth<>1"
                 Else
                     Dim x As Date = dt(0)("birthday")
-                    tp &= vbCrLf & $"and not (birthday=1 and {x:MM}<>datepart(month,getdate()) and {x:dd}<>datepart(day,getdate()))"
+                    tp &= vbCrLf & $"and not (birthday=1 and ({x:MM}<>datepart(month,getdate()) or {x:dd}<>datepart(day,getdate())))"
                     ' Birth-month promotions are kept only during the customer's birth month.
                     tp &= vbCrLf & $"and not (birthmonth=1 and {x:MM}<>datepart(month,getdate()))"
                 End If
@@ -130,11 +130,12 @@ Coalesce(CustListID,0) as CustListID,Coalesce(ExcludeListID,0) as ExcludeListID
 From Promotions with (nolock) Where promotiontype = 8 and isActive=1
                      Order By priority"
             outdt = SQLWithResults(tp, True, 500000, "", "", False, "", "")
-            ' With no promotion selected this returns before the reset below, so discounts applied
-            ' automatically on an earlier pass stay on the ticket.
-            If outdt.Rows.Count = 0 Then Return ""
-            DataTableToSQLTable(outdt, TempTableSelectedPromotions)
-            outdt = FilterByCustomerList(TempTableSelectedPromotions)
+            ' With no promotion selected the loop below has nothing to run, but the reset still takes
+            ' off the discounts applied automatically on an earlier pass.
+            If outdt.Rows.Count > 0 Then
+                DataTableToSQLTable(outdt, TempTableSelectedPromotions)
+                outdt = FilterByCustomerList(TempTableSelectedPromotions)
+            End If
 
             EMsgAddition = RemoveQtyDiscSalePrice()
             If EMsgAddition <> "" Then Return "Error in RemoveQtyDiscSalePrice Routin in Promotions" & vbCrLf & EMsgAddition
@@ -162,9 +163,8 @@ Season=case when Season Is null then '' else Season end"
                 ' double-dip check.
                 If r("promotiontype") <> 12 Then ' do not make a method for dynamic.  need to set what gets selected and looped thru in dynamic method
                     selectCriteria = GetMatchListQuery(r, "listid")
-                    ' An empty match-list query ends the whole calculation and returns "", so
-                    ' promotions later in the priority order are not applied.
-                    If selectCriteria = "" Then Return ""
+                    ' An empty match-list query skips this promotion; the later ones still run.
+                    If selectCriteria = "" Then Continue For
                     ExcludeTemp = GetMatchListQuery(r, "ExcludeListId")
                     If ExcludeTemp <> "" Then
                         ExcludeDT = SQLWithResults(ExcludeTemp, True, 500000, "", "", False, "", "")
@@ -353,9 +353,9 @@ Season=case when Season Is null then '' else Season end"
                 Next
             End If
             tp &= vbCrLf & $"update {tb} Set discount=discount/quantity where discountType='$'"
-            ' This runs after the dollar split, so a converted percent discount is not divided by
-            ' quantity again.
-            tp &= vbCrLf & $"update {tb} set discount=discount/100*subtotal,discounttype='$' where discountType='%'"
+            ' This runs after the dollar split: the percent of the line subtotal is divided by
+            ' quantity here, once.
+            tp &= vbCrLf & $"update {tb} set discount=discount/100*subtotal/quantity,discounttype='$' where discountType='%'"
             ' Dollar discounts become per unit, e.g. 6 off a quantity of 3 gives each row
             ' saleprice-2 with quantity 1.
             tp &= vbCrLf & $"update {tb} set subtotal=saleprice-discount,quantity=1 where discountType='$'"

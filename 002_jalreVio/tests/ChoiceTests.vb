@@ -13,6 +13,8 @@ Public Class ChoiceTests
     <Fact> Sub DatesTimeOfDayWeekdaysStores()
         Dim n = Now, hm = Function(h As Integer) New Date(1900, 1, 1).AddHours((n.Hour + h) Mod 24).AddMinutes(n.Minute)
         Assert.True(Applies())
+        Exec("update promotions set EndDate=@p0", Today.AddDays(-1)) ' the promotion has ended: its discount comes off
+        Check("0.00/10.00")
         Assert.False(Applies("StartDate", Today.AddDays(1), "EndDate", Today.AddDays(2)))
         Assert.True(Applies("StartTimeOfDay", New Date(1900, 1, 1, 0, 0, 0), "EndTimeOfDay", New Date(1900, 1, 1, 23, 59, 0)))
         Assert.False(Applies("StartTimeOfDay", hm(2), "EndTimeOfDay", hm(3)))
@@ -36,6 +38,10 @@ Public Class ChoiceTests
         Customer("C3", "Y", New Date(1990, Today.Month, 1).AddMonths(1), "C")
         Assert.False(Applies("BirthMonth", 1))
         Assert.False(Applies("CustTypes", ",A,B,"))
+        Customer("C4", "Y", New Date(2000, Today.Month, Today.Day), "")
+        Assert.True(Applies("BirthDay", 1))
+        Customer("C5", "Y", New Date(2000, Today.Month, If(Today.Day = 1, 2, 1)), "")
+        Assert.False(Applies("BirthDay", 1)) ' the birth month, not the day
     End Sub
 
     <Fact> Sub AskCashier_OnlyWhenTheCashierActivatedIt()
@@ -61,6 +67,7 @@ Public Class ChoiceTests
     <Fact> Sub ExcludeList_LeavesItsItemsAlone()
         List(22, "upc", "W", "TB")
         Promo(4, "ExcludeListID", 22, "TotalReceiptDiscountType", "%", "TotalReceiptDiscountFigure", 10)
+        Promo(4, "Priority", -1, "ListID", 99, "TotalReceiptDiscountType", "%", "TotalReceiptDiscountFigure", 50) ' list 99 has no header: skipped
         Sale("TA 10 1", "TB 8 1")
         Check("1.00/9.00 0.00/8.00")
     End Sub

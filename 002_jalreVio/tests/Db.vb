@@ -74,6 +74,13 @@ Public MustInherit Class PosTest
         Return Promotions.CalcPromotions()
     End Function
 
+    ''' <summary>Runs the promotion again, allowed to double dip, on undiscounted lines that already hold a promotion whose id begins with its digits.</summary>
+    Protected Shared Sub CheckBesideLongerId(id As Integer, expected As String)
+        SetPromo(id, "AllowDoubleDip", 1)
+        Exec($"update {Lines} set promotions=@p0, discount=0, discountamount=0, autodiscountapplied=0, subtotal=saleprice*quantity", "," & id & "0")
+        Check(expected)
+    End Sub
+
     ''' <summary>Each line's discount/subtotal in line order, e.g. "1.00/9.00 0.00/5.00".</summary>
     Protected Shared Function Got() As String
         Return String.Join(" ", SQLWithResults($"select discount, subtotal from {Lines} order by id").Rows.Cast(Of DataRow).Select(
