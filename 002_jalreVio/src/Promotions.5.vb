@@ -281,13 +281,15 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
             SQLImmediate($"alter table {tempTable} alter column discount decimal(12,2)")
             ' The temp discount already holds the line's earlier discount plus this
             ' promotion's share, so the update replaces a.discount rather than adding to it.
-            ' Grouping by id sums rows of the same sale line. The NOT LIKE guard skips lines
+            ' Grouping by id sums rows of the same sale line; each row carries one unit's part of
+            ' the earlier discount (saleprice*quantity-subtotal), so units left out of every
+            ' bundle add theirs back and a line on both lists counts it once. The NOT LIKE guard skips lines
             ' already tagged with this promotion, and the tag appended is ",id", the form
             ' DoubleDipItem strips at the front.
             result = $"update {tempTable} set discounttype='$', discount=subtotal/cast(quantity as decimal(18,2)) * discount / 100.0 where discounttype='%'
-        update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{r("id")}') 
+        update a set a.autodiscountapplied=1,a.discount=b.discount+(a.saleprice*a.quantity-a.subtotal)*(a.quantity-b.units)/a.quantity,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{r("id")}') 
         from {PosTemp} a,
-            (select id,discounttype,sum(discount) as discount 
+            (select id,discounttype,sum(discount) as discount,count(*) as units 
             from {tempTable} group by id,discounttype) b 
             where a.id=b.id and not concat(a.Promotions,',') like '%,{r("id")},%'"
             SQLImmediate(result)

@@ -158,7 +158,7 @@ Partial Public Module Promotions
                         NewSalePrice = vSalePrice - onSale(0)("onSaleFigure")
                         DiscType = "$"
                         Discount = onSale(0)("onsalefigure")
-                        WD = String.Format("${0} WhyDiscExplain", onSale(0)("onsalefigure"))
+                        WD = String.Format("${0} {1}", onSale(0)("onsalefigure"), saleReason)
                     End If
             End Select
         End If

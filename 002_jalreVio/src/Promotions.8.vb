@@ -80,7 +80,7 @@ And (Stores='' or Stores like ('%{StoreNo}%'))"
             Dim dtCust As DataTable = SQLWithResults($"select * from rpcust with (nolock) where customerid='{Replace(PromoCustomerID, "'", "''")}'", True)
             If dtCust(0)("member") <> "Y" Then Q += vbCrLf & "and membersonly<>1"
             If dtCust(0)("birthday") = "1/1/1900" Then
-                Q += vbCrLf & "and birthmonth<>1"
+                Q += vbCrLf & "and birthmonth<>1 and birthday<>1"
             Else
                 Dim BirthDate As Date = dtCust(0)("birthday")
                 Q += vbCrLf & $"and not (birthday=1 and ({BirthDate:MM}<>datepart(month,getdate()) or {BirthDate:dd}<>datepart(day,getdate())))"

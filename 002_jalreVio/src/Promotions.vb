@@ -83,10 +83,10 @@ from promotions with (nolock)
                 If dt(0)("member") <> "Y" Then
                     tp &= vbCrLf & "and membersonly<>1"
                 End If
-                ' This date marks a customer with no birthday on file, and birth-month promotions
-                ' are then excluded.
+                ' This date marks a customer with no birthday on file, and birthday and birth-month
+                ' promotions are then excluded.
                 If dt(0)("birthday") = "1/1/1900" Then
-                    tp &= vbCrLf & "and birthmonth<>1"
+                    tp &= vbCrLf & "and birthmonth<>1 and birthday<>1"
                 Else
                     Dim x As Date = dt(0)("birthday")
                     tp &= vbCrLf & $"and not (birthday=1 and ({x:MM}<>datepart(month,getdate()) or {x:dd}<>datepart(day,getdate())))"
@@ -179,6 +179,7 @@ Season=case when Season Is null then '' else Season end"
                     isDoubleDip = AllowDoubleDip(r)
                     If isDoubleDip = False Then Continue For
                 End If
+                Dim earlier As String = o
                 Select Case r("promotiontype")
                     Case Is = 1
                         o = CalcPromotionBogo(r)
@@ -205,9 +206,9 @@ Season=case when Season Is null then '' else Season end"
                     Case Is = 12 ' dynamic pricing
                         o = CalcPromotionDynamic(r)
                 End Select
+                If earlier <> "" Then o = earlier & If(o = "", "", vbCrLf & o)
             Next
-            ' Only the result of the last promotion handled is returned, because each call
-            ' overwrites o.
+            ' The error texts of all promotions handled are returned, one after another.
             Return o
         Catch ex As Exception
             Return o & vbCrLf & "Call RENROZO Error in Calculate Promotions"

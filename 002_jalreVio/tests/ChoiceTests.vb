@@ -30,6 +30,7 @@ Public Class ChoiceTests
         Assert.True(Applies("CustomerRequired", 1))
         Assert.False(Applies("MembersOnly", 1))
         Assert.False(Applies("BirthMonth", 1)) ' no birthday on file
+        Assert.False(Applies("BirthDay", 1))
         Assert.False(Applies("CustTypes", ",A,B,")) ' no class is "(empty)"
         Customer("C2", "Y", New Date(1990, Today.Month, 1), "B")
         Assert.True(Applies("MembersOnly", 1))

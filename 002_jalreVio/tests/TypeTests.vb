@@ -112,6 +112,13 @@ Public Class TypeTests
         SetPromo(id, "BogoBuyQty", 2)
         Exec($"update {Lines} set quantity=case upc when 'TE' then 3 else 2 end")
         Check("15.00/30.00 5.00/15.00")
+        ' after 10% off every line: the third E and the second F, in no bundle, keep their 10%
+        SetPromo(id, "AllowDoubleDip", 1)
+        Promo(4, "Priority", -1, "TotalReceiptDiscountType", "%", "TotalReceiptDiscountFigure", 10)
+        Check("16.50/28.50 6.00/14.00")
+        ' E on both lists, one unit a bundle: its 10% counts once
+        SetPromo(id, "BogoBuyQty", 1) : SetPromo(id, "TripListID", 10)
+        Check("25.50/19.50 2.00/18.00")
     End Sub
 
     <Fact> Sub Markdown_WithoutCap_WithCap()
