@@ -60,26 +60,26 @@ Public Module Common
     Public mylang As String = ""
     Public UserCode As String = ""
 
-    Public Function GetFromINI(x1 As String) As String
+    Public Function GetFromINI(vName As String) As String
         Dim xValue As String
         Try
-            If x1 Is Nothing Then Return ""
-            If x1 = "" Then Return ""
-            If x1 = "DSN" _
-                Or x1 = "odbcdatabase" _
-                Or x1 = "odbcpassword" _
-                Or x1 = "odbcuserid" _
-                Or x1 = "server" _
-                Or x1 = "serverversion" _
-                Or x1 = "storeno" _
-                Or x1 = "cashregisterno" _
-                Or x1 = "ConnectionTimeOut" Then
-                Dim xStart As Integer = InStr(iniLine, vbCrLf & x1 & "=", vbTextCompare)
+            If vName Is Nothing Then Return ""
+            If vName = "" Then Return ""
+            If vName = "DSN" _
+                Or vName = "odbcdatabase" _
+                Or vName = "odbcpassword" _
+                Or vName = "odbcuserid" _
+                Or vName = "server" _
+                Or vName = "serverversion" _
+                Or vName = "storeno" _
+                Or vName = "cashregisterno" _
+                Or vName = "ConnectionTimeOut" Then
+                Dim xStart As Integer = InStr(iniLine, vbCrLf & vName & "=", vbTextCompare)
                 If xStart <> 0 Then
                     xStart += 2
                     Dim xEnd As Integer = InStr(xStart, iniLine, vbCrLf, vbTextCompare)
                     If xEnd = 0 Then xEnd = Len(iniLine) + 1
-                    xValue = Trim(Mid(iniLine, xStart + Len(x1) + 1, xEnd - xStart - Len(x1) - 1))
+                    xValue = Trim(Mid(iniLine, xStart + Len(vName) + 1, xEnd - xStart - Len(vName) - 1))
                 Else
                     xValue = ""
                 End If
@@ -87,7 +87,7 @@ Public Module Common
                 If IsDBNull(xValue) Then xValue = ""
                 If xValue Is Nothing Then xValue = ""
             Else
-                xValue = SQLWithResults("select dbo.getini('" & x1 & "','" & StoreNo & "','" & CashRegisterNo & "')", True).Rows(0)(0)
+                xValue = SQLWithResults("select dbo.getini('" & vName & "','" & StoreNo & "','" & CashRegisterNo & "')", True).Rows(0)(0)
             End If
             Return xValue
         Catch x As Exception
@@ -193,11 +193,11 @@ Public Module Common
             End Select
         End If
 
-        Dim SQLdapter As SqlDataAdapter
+        Dim SQLAdapter As SqlDataAdapter
         Dim xcounter As Integer
         sqlCommand = New SqlCommand(IsolationLevel & x, mySQLConnection)
         sqlCommand.CommandTimeout = 120
-        SQLdapter = New SqlDataAdapter(sqlCommand)
+        SQLAdapter = New SqlDataAdapter(sqlCommand)
         sqlCommand.CommandType = CommandType.Text
         If vParameters IsNot Nothing Then sqlCommand.Parameters.AddRange(vParameters)
         If vTimeOut <> 500000 Then sqlCommand.CommandTimeout = vTimeOut Else sqlCommand.CommandTimeout = 100000
@@ -205,11 +205,11 @@ Public Module Common
         While xcounter < 9
             Try
                 If Not vThreaded Then
-                    SQLdapter.Fill(dt)
+                    SQLAdapter.Fill(dt)
                 Else
                     Dim SdaTask = Task.Factory.StartNew(Sub()
                                                             Try
-                                                                SQLdapter.Fill(dt)
+                                                                SQLAdapter.Fill(dt)
                                                             Catch ex As Exception
                                                                 SQLRes = ex.Message
                                                                 Throw
@@ -228,7 +228,7 @@ Public Module Common
 
                 SQLWithResults = dt
                 sqlCommand.Dispose()
-                SQLdapter.Dispose()
+                SQLAdapter.Dispose()
                 If Not keepAlive Then mySQLConnection.Close()
                 xcounter = 9
             Catch ex As Exception
@@ -313,8 +313,8 @@ Public Module Common
                     Return xRes
                 End Try
 
-                Dim x2 As Integer = 0
-                While x2 < 9
+                Dim xcounter As Integer = 0
+                While xcounter < 9
                     Try
                         sqlCommand.Connection = mySQLConnection
                         sqlCommand.CommandText = IsolationLevel & x
@@ -341,10 +341,10 @@ Public Module Common
                             If SdaTask.IsFaulted Then Throw New Exception(xRes)
                         End If
                         SQLImmediate = ""
-                        x2 = 9
+                        xcounter = 9
                     Catch ex As Exception
-                        If InStr(ex.Message, "collation conflict", vbTextCompare) > 0 And InStr(x, "##", vbTextCompare) > 0 And x2 = 0 Then
-                            x2 = 2
+                        If InStr(ex.Message, "collation conflict", vbTextCompare) > 0 And InStr(x, "##", vbTextCompare) > 0 And xcounter = 0 Then
+                            xcounter = 2
                             Dim xTable As String = Mid(x, InStr(x, "##", vbTextCompare))
                             If InStr(xTable, " ", vbTextCompare) > 0 Then xTable = Left(xTable, InStr(xTable, " ", vbTextCompare))
                             If InStr(xTable, "]", vbTextCompare) > 0 Then xTable = Left(xTable, InStr(xTable, "]", vbTextCompare))
@@ -352,7 +352,7 @@ Public Module Common
                             If InStr(xTable, ",", vbTextCompare) > 0 Then xTable = Left(xTable, InStr(xTable, ",", vbTextCompare))
                             ChangeTempDBTableCollation(xTable)
                         Else
-                            x2 = 9
+                            xcounter = 9
                             SQLImmediate = ex.Message
                             xRes = ex.Message
                             SQLRes = xRes
@@ -389,22 +389,22 @@ Public Module Common
         Dim defCol As String = SQLWithResults("select collation_name from sys.databases where name='" & ODBCDataBase & "'", True).Rows(0)(0)
         Dim tempdbCol As String = SQLWithResults("select collation_name from sys.databases where name='tempdb'", True).Rows(0)(0)
         If defCol = tempdbCol Then Exit Sub
-        Dim xTable As String = "use tempdb"
-        xTable &= vbCrLf & "SELECT c.name as ColName, t.name as ColType,c.max_length"
-        xTable &= vbCrLf & "FROM sys.columns AS c"
-        xTable &= vbCrLf & "JOIN sys.types AS t ON c.user_type_id=t.user_type_id"
-        xTable &= vbCrLf & "where OBJECT_NAME(c.OBJECT_ID)='" & vTable & "' and t.name='varchar'"
-        Dim dtR As DataTable = SQLWithResults(xTable, True)
-        xTable = ""
+        Dim xq As String = "use tempdb"
+        xq &= vbCrLf & "SELECT c.name as ColName, t.name as ColType,c.max_length"
+        xq &= vbCrLf & "FROM sys.columns AS c"
+        xq &= vbCrLf & "JOIN sys.types AS t ON c.user_type_id=t.user_type_id"
+        xq &= vbCrLf & "where OBJECT_NAME(c.OBJECT_ID)='" & vTable & "' and t.name='varchar'"
+        Dim dtR As DataTable = SQLWithResults(xq, True)
+        xq = ""
         For Each R As DataRow In dtR.Rows
             Dim xLen As String = If(R("max_length") > 0, R("max_length"), "max")
-            xTable += vbCrLf & "ALTER TABLE " & vTable & " ALTER COLUMN " & R("colname") & " varchar(" & xLen & ") COLLATE " & defCol
-            xTable &= vbCrLf & "go"
+            xq += vbCrLf & "ALTER TABLE " & vTable & " ALTER COLUMN " & R("colname") & " varchar(" & xLen & ") COLLATE " & defCol
+            xq &= vbCrLf & "go"
         Next
-        If xTable <> "" Then
-            xTable &= vbCrLf & "use " & ODBCDataBase
-            xTable &= vbCrLf + "go"
-            SQLImmediate(xTable, True)
+        If xq <> "" Then
+            xq &= vbCrLf & "use " & ODBCDataBase
+            xq &= vbCrLf + "go"
+            SQLImmediate(xq, True)
         Else
             SQLImmediate("use " & ODBCDataBase, True)
         End If
@@ -602,15 +602,13 @@ Public Module Common
     End Function
 
     Public Sub CreateINIFromCentral(Optional filename As String = "c:\pos\renrozo.ini")
-        Dim secProtocolTLS As System.Net.SecurityProtocolType = System.Net.SecurityProtocolType.Tls12
-        System.Net.ServicePointManager.SecurityProtocol = secProtocolTLS
+        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         If filename = "" Then filename = "c:\pos\renrozo.ini"
         If Not File.Exists(filename) Then filename = "c:\pos\renrozo.ini"
         Dim sr As New System.IO.StreamReader(filename)
         iniLine = sr.ReadToEnd()
         sr.Close()
         iniLine = RENROZOEncrypt(1, iniLine)
-        Dim arrINI() As String = iniLine.Split("=")
         ODBCDataBase = GetFromINI("ODBCDatabase")
         ODBCPassword = GetFromINI("odbcPassword")
         ODBCUserID = GetFromINI("odbcUserID")
@@ -725,10 +723,10 @@ Public Module Common
 
     Public Sub DelTemp(vTB As String)
         Try
-            Dim xY As String
-            xY = "if OBJECT_ID('tempdb.dbo." & vTB & "','U') is not null drop table " & vTB
-            xY &= vbCrLf & "if exists(select * from vrptempdb.dbo.sysobjects where name='" & vTB.Replace("vrptempdb.dbo.", "") & "') drop table " & vTB
-            If SQLImmediate(xY, True) <> "" Then
+            Dim xq As String
+            xq = "if OBJECT_ID('tempdb.dbo." & vTB & "','U') is not null drop table " & vTB
+            xq &= vbCrLf & "if exists(select * from vrptempdb.dbo.sysobjects where name='" & vTB.Replace("vrptempdb.dbo.", "") & "') drop table " & vTB
+            If SQLImmediate(xq, True) <> "" Then
             End If
         Catch ex As Exception
 
@@ -1177,7 +1175,7 @@ Public Module Common
     Public Function IsSecurityOK(vFunction As String, vUserCode As String, Optional vSilent As Integer = 0) As Boolean
         'Check to see if security is ok
         If vFunction = "" Then Return True
-        Dim jj As Boolean = False
+        Dim xOK As Boolean = False
         Dim dt As DataTable = SQLWithResults("DECLARE @return_value int," & vbCrLf & "@Description varchar(100)," & vbCrLf & "@Rights varchar(1)" & vbCrLf &
         "EXEC @return_value = [dbo].[SecurityClear]" & vbCrLf &
         "@Module = @vFunction," & vbCrLf &
@@ -1187,16 +1185,16 @@ Public Module Common
         "SELECT @Description as N'@Description'," & vbCrLf &
         "@Rights as N'@Rights'", True, vParameters:={New SqlParameter("@vFunction", vFunction), New SqlParameter("@vUserCode", vUserCode)})
         If IsDBNull(dt.Rows(0)("@rights")) Then
-            jj = False
+            xOK = False
         Else
             Select Case dt.Rows(0)("@rights")
-                Case "A" : jj = True
-                Case "N" : jj = False
-                Case "F" : jj = False
+                Case "A" : xOK = True
+                Case "N" : xOK = False
+                Case "F" : xOK = False
             End Select
         End If
         dt.Dispose()
-        Return jj
+        Return xOK
     End Function
 
     Public Function IsShowCost(ShowCostUser As String) As Boolean
@@ -1312,18 +1310,18 @@ Public Module Common
             If Not Directory.Exists(PicDir) Then
                 Return ""
             End If
-            Dim ok() As String = Split(xPriority, ",", Compare:=vbTextCompare)
+            Dim xExtensions() As String = Split(xPriority, ",", Compare:=vbTextCompare)
             If vcolor <> "" Then
-                For c As Integer = 0 To ok.Count - 1
-                    If File.Exists(PicDir & vProduct & "^" & vcolor & "." & ok(c)) Then
-                        xfn = PicDir & vProduct & "^" & vcolor & "." & ok(c)
+                For c As Integer = 0 To xExtensions.Count - 1
+                    If File.Exists(PicDir & vProduct & "^" & vcolor & "." & xExtensions(c)) Then
+                        xfn = PicDir & vProduct & "^" & vcolor & "." & xExtensions(c)
                         Return xfn
                     End If
                 Next
             End If
-            For c As Integer = 0 To ok.Count - 1
-                If File.Exists(PicDir & vProduct & "." & ok(c)) Then
-                    xfn = PicDir & vProduct & "." & ok(c)
+            For c As Integer = 0 To xExtensions.Count - 1
+                If File.Exists(PicDir & vProduct & "." & xExtensions(c)) Then
+                    xfn = PicDir & vProduct & "." & xExtensions(c)
                     Return xfn
                 End If
             Next

@@ -1,4 +1,4 @@
-''' <summary>One test per job of DrareRel.Common (PLAN.md jobs 1-11), called as a program calls it.</summary>
+''' <summary>One test per task of DrareRel.Common, called as a program calls it.</summary>
 <Collection("db")>
 Public Class Jobs
     Private ReadOnly T As String = Db.T

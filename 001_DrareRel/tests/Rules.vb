@@ -1,4 +1,4 @@
-''' <summary>The rules, branches and error paths that the jobs rest on.</summary>
+''' <summary>The rules, branches and error paths under the calls that Jobs makes.</summary>
 <Collection("db")>
 Public Class Rules
     Private ReadOnly T As String = Db.T
