@@ -143,7 +143,7 @@ Public Module Common
 
     Public ExportWithHeaders As Boolean = True
 
-    Public Function SQLWithResults(x As String, Optional ByVal keepAlive As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional ByVal vThreaded As Boolean = False, Optional vTag As String = "", Optional vTag2 As String = "", Optional vParameters As SqlParameter() = Nothing) As DataTable
+    Public Function SQLWithResults(x As String, Optional ByVal keepAlive As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional ByVal vThreaded As Boolean = False, Optional vParameters As SqlParameter() = Nothing) As DataTable
         Dim dt As DataTable = Nothing
 
         x = Trim(x)
@@ -262,7 +262,7 @@ Public Module Common
         sqlCommand.Dispose()
     End Function
 
-    Public Function SQLImmediate(x As String, Optional leaveOpen As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional vThreaded As Boolean = False, Optional vTag As String = "") As String
+    Public Function SQLImmediate(x As String, Optional leaveOpen As Boolean = False, Optional vTimeOut As Integer = 500000, Optional IsolationLevel As String = "", Optional ByVal vCnn As String = "", Optional vThreaded As Boolean = False) As String
         Dim xRes As String = ""
         While InStr(x, "  GO", vbBinaryCompare) > 0
             x = x.Replace("  GO", " go")

@@ -24,20 +24,20 @@ Partial Public Module Promotions
             End If
             Dim bogoquantity As Integer = Val(r("BogoBuyQty")) + Val(r("BogoGetQty"))
             Dim remainder As Integer
-            Dim multiplyBy As Integer
-            Dim totalforget As Integer
+            Dim getunits As Integer
+            Dim buyunits As Integer
             If TotalQuantity >= bogoquantity Then
                 remainder = TotalQuantity Mod bogoquantity
                 ' Worked example: buy 2 get 1 with 7 units gives sets of 3, remainder 1,
-                ' multiplyBy 2 units to get, and totalforget 4 units to buy.
-                multiplyBy = Floor(TotalQuantity / bogoquantity) * r("BogoGetQty")
-                totalforget = TotalQuantity - (remainder + multiplyBy)
+                ' getunits 2 units to get, and buyunits 4 units to buy.
+                getunits = Floor(TotalQuantity / bogoquantity) * r("BogoGetQty")
+                buyunits = TotalQuantity - (remainder + getunits)
             Else ' not enough amount for bogo
                 Return ""
             End If
             ' Units in complete sets (6 in the example); every row after these may become an odd
             ' row.
-            Dim totalforbuy As Integer = totalforget + multiplyBy
+            Dim setunits As Integer = buyunits + getunits
             Dim oddnumber As Integer = remainder
             ' The sort puts the dearest units first, so within each set the buy slots take the
             ' higher prices and the get slots the lower ones.
@@ -45,19 +45,19 @@ Partial Public Module Promotions
             Dim dt = SQLWithResults(t)
 
             ' fill the buy get odd fields here
-            Dim howmanytobuy As Decimal  'as far as bogo buy quantity goes
+            Dim getpricetotal As Decimal
             For i As Integer = 0 To dt.Rows.Count - 1
                 ' Each row is counted as one unit, so its position in the set decides buy or get.
-                If totalforbuy <> 0 And (i Mod bogoquantity) < r("BogoBuyQty") Then
+                If setunits <> 0 And (i Mod bogoquantity) < r("BogoBuyQty") Then
                     dt(i)("BuyGetOrOdd") = "B"
                 End If
-                If totalforbuy <> 0 And (i Mod bogoquantity) >= r("BogoBuyQty") Then
+                If setunits <> 0 And (i Mod bogoquantity) >= r("BogoBuyQty") Then
                     dt(i)("BuyGetOrOdd") = "G"
                     ' Running sum of unit prices of the get rows, used below to weight each row's
                     ' share of a dollar discount.
-                    howmanytobuy += dt(i)("subtotal") / dt(i)("quantity")
+                    getpricetotal += dt(i)("subtotal") / dt(i)("quantity")
                 End If
-                If (totalforbuy = 0 And oddnumber <> 0) Then
+                If (setunits = 0 And oddnumber <> 0) Then
                     dt(i)("BuyGetOrOdd") = "O"
                     oddnumber -= 1
                     dt(i)("discounttype") = "$"
@@ -65,7 +65,7 @@ Partial Public Module Promotions
                     ' their unit price.
                     dt(i)("discount") += ((dt(i)("subtotal") / dt(i)("quantity")) * r("BogoOddQtyDiscountPct")) / 100
                 Else
-                    totalforbuy -= 1
+                    setunits -= 1
                 End If
             Next
             'calculate discount here and push it to the datatable
@@ -73,18 +73,18 @@ Partial Public Module Promotions
             Dim calctotaldiscount As Decimal = 0 'as far as bogo discount goes
             ' The last get row takes the dollar total minus the rounded shares already given, so
             ' the shares add up exactly.
-            Dim discountcount As Integer = multiplyBy
+            Dim discountcount As Integer = getunits
             For i As Integer = 0 To dt.Rows.Count - 1
                 If dt(i)("BuyGetOrOdd") = "G" Then
                     If r("BogoDiscountType") = "$" Then
                         dt(i)("discounttype") = "$"
                         If discountcount = 1 Then
-                            ' multiplyBy / BogoGetQty is the number of complete sets; e.g. a 5.00
+                            ' getunits / BogoGetQty is the number of complete sets; e.g. a 5.00
                             ' figure over 2 sets gives 10.00 in total.
-                            dt(i)("discount") = (dt(i)("discount") + (r("bogodiscountfigure") * (multiplyBy / r("BogoGetQty")))) - calctotaldiscount
+                            dt(i)("discount") = (dt(i)("discount") + (r("bogodiscountfigure") * (getunits / r("BogoGetQty")))) - calctotaldiscount
                             calctotaldiscount = 0
                         Else
-                            Dim totaldiscountget As Decimal = ((dt(i)("subtotal") / dt(i)("quantity") / howmanytobuy) * (r("bogodiscountfigure") * (multiplyBy / r("BogoGetQty"))))
+                            Dim totaldiscountget As Decimal = ((dt(i)("subtotal") / dt(i)("quantity") / getpricetotal) * (r("bogodiscountfigure") * (getunits / r("BogoGetQty"))))
                             ' Shares are rounded to cents before they are added, so the running
                             ' total matches what is stored.
                             dt(i)("discount") += totaldiscountget.ToString("F2")
@@ -93,7 +93,7 @@ Partial Public Module Promotions
                     Else
                         dt(i)("discounttype") = "$"
                         'add the discount
-                        'calculate the discount that has to be there for eg if bogoam is 3 but totalforget is 6 getting +100%
+                        'calculate the discount that has to be there for eg if bogoam is 3 but buyunits is 6 getting +100%
                         dt(i)("discount") += ((dt(i)("subtotal") / dt(i)("quantity")) * r("bogodiscountfigure")) / 100
                     End If
                     discountcount -= 1
@@ -157,12 +157,11 @@ Partial Public Module Promotions
                     dt(i)("MixOrOdd") = "O"
                     oddnumber -= 1
                     dt(i)("discountType") = "$"
-                    dt(i)("discount") = dt(i)("discount")
                 Else
                     totalmatch -= 1
                 End If
             Next
-            ' prepare discout left from here ( this code comes after the loop above)
+            ' prepare discount left from here
             Discountleft = ActualTotal - (r("totalamountafterdiscount") * (multiplyBy / r("mixandmatchqty")))
 
             totalmatch = multiplyBy
@@ -236,7 +235,6 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{promoid},%'"
                 ' 3.00. When no tier is reached it is 0, and the rows are still written back and
                 ' marked.
                 dt(i)("discount") += ((dt(i)("subtotal") / dt(i)("quantity")) * discountamount) / 100
-                dt(i)("discount") = Decimal.Parse(dt(i)("discount"))
             Next
             DataTableToSQLTable(dt, temppromotable)
             SQLImmediate("alter table " & temppromotable & " alter column discount decimal(12,2)")

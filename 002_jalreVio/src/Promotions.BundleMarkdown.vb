@@ -13,7 +13,7 @@ Partial Public Module Promotions
         Try
 
             Dim result = True
-            Dim promoot() As String
+            Dim promoIds() As String
             Dim promostring As String
             Dim query As String
             promostring = item("Promotions")
@@ -24,11 +24,11 @@ Partial Public Module Promotions
 
             ' The list is stored as ",id,id", so drop the leading comma before splitting.
             promostring = promostring.Substring(1)
-            promoot = Split(promostring, ",")
+            promoIds = Split(promostring, ",")
             Dim promoid As Long
             ' Any non-numeric entry refuses the promotion, and only numeric ids reach the IN
             ' list below.
-            For Each p In promoot
+            For Each p In promoIds
                 If Not Long.TryParse(p, promoid) Then
                     Return False
                 End If
@@ -110,8 +110,8 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
                 Return ""
             End If
 
-            Dim tempTriplListitemstable = GetTempTableName("promoBundle2")
-            result = CreateTempTable(tempTriplListitemstable, triplist)
+            Dim tempTripListItemsTable = GetTempTableName("promoBundle2")
+            result = CreateTempTable(tempTripListItemsTable, triplist)
             If result <> "" Then
                 Return result
             End If
@@ -120,9 +120,9 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
                 Return ""
             End If
 
-            result = $"update {tempTriplListitemstable} set subtotal=saleprice*quantity-discount"
+            result = $"update {tempTripListItemsTable} set subtotal=saleprice*quantity-discount"
             SQLImmediate(result)
-            Dim triplistitems = SQLWithResults($"select *,cast(0 as integer) as BundleID from {tempTriplListitemstable} order by subtotal/quantity desc")
+            Dim triplistitems = SQLWithResults($"select *,cast(0 as integer) as BundleID from {tempTripListItemsTable} order by subtotal/quantity desc")
 
             'get the Bundle ID for each item
             Dim bgcount As Integer = BogoBuyQty
@@ -148,26 +148,26 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
             Next
 
             ' Find the last bundle number on each side and how many rows it holds. With
-            ' BogoBuyQty 2 and rows numbered 1,1,2,2,3 this ends with newbundleid 3 and itz 1.
+            ' BogoBuyQty 2 and rows numbered 1,1,2,2,3 this ends with newbundleid 3 and lastbundlerows 1.
             Dim newbundleid As Integer = 1
-            Dim itz As Integer = 0
+            Dim lastbundlerows As Integer = 0
             For f = 0 To bundleitems.Rows.Count - 1
                 If bundleitems(f).Item("bundleid") > newbundleid Then
                     newbundleid = bundleitems(f).Item("bundleid")
-                    itz = 1
+                    lastbundlerows = 1
                 Else
-                    itz = itz + 1
+                    lastbundlerows = lastbundlerows + 1
                 End If
             Next
 
             Dim newtripid As Integer = 1
-            Dim ict As Integer = 0
+            Dim lasttriprows As Integer = 0
             For f = 0 To triplistitems.Rows.Count - 1
                 If triplistitems(f).Item("bundleid") > newtripid Then
                     newtripid = triplistitems(f).Item("bundleid")
-                    ict = 1
+                    lasttriprows = 1
                 Else
-                    ict = ict + 1
+                    lasttriprows = lasttriprows + 1
                 End If
             Next
 
@@ -177,29 +177,29 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
             ' one short and a get side of 4 bundles gives max 2.
             Dim max As Integer
             If newbundleid < newtripid Then
-                If itz = BogoBuyQty Then
+                If lastbundlerows = BogoBuyQty Then
                     max = newbundleid
                 Else
                     max = newbundleid - 1
                 End If
             Else
-                If ict = BogoGetQty Then
+                If lasttriprows = BogoGetQty Then
                     max = newtripid
                 Else
                     max = newtripid - 1
                 End If
             End If
-            If newbundleid = newtripid And itz <> BogoBuyQty Then max = newbundleid - 1
+            If newbundleid = newtripid And lastbundlerows <> BogoBuyQty Then max = newbundleid - 1
 
             ' Trim both sides to the same number of bundles. When max is 0 every row is kept.
             If max <> 0 Then
                 DataTableToSQLTable(bundleitems, tempTable)
-                DataTableToSQLTable(triplistitems, tempTriplListitemstable)
+                DataTableToSQLTable(triplistitems, tempTripListItemsTable)
                 SQLImmediate($"delete from {tempTable} where bundleid > {max}")
-                SQLImmediate($"delete from {tempTriplListitemstable} where bundleid > {max}")
+                SQLImmediate($"delete from {tempTripListItemsTable} where bundleid > {max}")
                 'refill the tables
                 bundleitems = SQLWithResults($"select * from {tempTable}")
-                triplistitems = SQLWithResults($"select * from {tempTriplListitemstable}")
+                triplistitems = SQLWithResults($"select * from {tempTripListItemsTable}")
             End If
 
             Dim bq As Integer = bundleitems.Rows.Count
@@ -231,8 +231,7 @@ from promotions with (nolock) where allowdoubledip=0 and id in ({promostring})"
             ' qq counts down across both loops, so only the final row of the whole pairing
             ' takes Bundlevalue minus the rounded shares already given, and the shares add up
             ' exactly to Bundlevalue.
-            Dim totitems As Integer = bq + tlq
-            Dim qq As Integer = totitems
+            Dim qq As Integer = bq + tlq
             Dim acumdiscount As Decimal = 0
             For bb = 0 To bundleitems.Rows.Count - 1
                 Dim itemr As Decimal

@@ -12,7 +12,7 @@ Partial Public Module Promotions
         Try
             Dim ID As Integer = r("listid")
             Dim s As String = $"select distinct kitid from promotiondynamic where id={ID}"
-            Dim dt As DataTable = SQLWithResults(s, True, 500000, "", "", False, "", "")
+            Dim dt As DataTable = SQLWithResults(s, True)
             Dim dtt As DataTable
             Dim excludeList As String = ""
             Dim nPrice As Decimal = 0
@@ -25,7 +25,7 @@ Partial Public Module Promotions
                 If excludeList <> "" Then
                     s = s & vbCrLf & $"and a.id not in({TruncateLastCharacters(excludeList, 1)})"
                 End If
-                dtt = SQLWithResults(s, True, 500000, "", "", False, "", "")
+                dtt = SQLWithResults(s, True)
                 ' If any kit has no matching line, the bundle is incomplete and nothing is
                 ' updated.
                 If dtt.Rows.Count = 0 Then
@@ -54,11 +54,11 @@ Partial Public Module Promotions
                 Case "%" 'percent off
                     discountFigure = r("bogodiscountfigure")
             End Select
-            Dim promoName As String = SQLWithResults($"select listname from promotionlistshdr with(nolock)where id={ID}", False, 500000, "", "", False, "", "")(0)(0)
+            Dim promoName As String = SQLWithResults($"select listname from promotionlistshdr with(nolock)where id={ID}", False)(0)(0)
             promoName = promoName.Replace("'", "''")
             s = $"update {PosTemp} set discounttype='$',discount=saleprice * {discountFigure} / 100.00,promotions='{promoName}',subtotal=saleprice * quantity-saleprice * {discountFigure} / 100.00 " & vbCrLf &
                 $"where id in({TruncateLastCharacters(excludeList, 1)})"
-            SQLImmediate(s, True, 500000, "", "", False, "")
+            SQLImmediate(s, True)
         Catch ex As Exception
             Return "Error in Calc Promo bundle" & vbCrLf & ex.Message
         End Try
@@ -66,15 +66,15 @@ Partial Public Module Promotions
 
     Public Function GetMatchListQuery(r As DataRow, listidType As String) As String
         Try
-            Dim s, query As String
-            Dim listID As Integer = r($"{listidType}")
+            Dim s As String
+            Dim listID As Integer = r(listidType)
             ' An unset exclude list must match no lines, so a query that always returns nothing is
             ' used. Other unset lists match every line.
             If listID = 0 And listidType = "excludeListID" Then
                 Return $"select top 1 * from {PosTemp} where 1=2"
             End If
             If listID > 0 Then
-                Dim dt As DataTable = SQLWithResults($"select listcolumn,blackorwhite from PromotionListsHdr with (nolock) where id={listID}", False, 500000, "", "", False, "", "")
+                Dim dt As DataTable = SQLWithResults($"select listcolumn,blackorwhite from PromotionListsHdr with (nolock) where id={listID}", False)
                 Dim blackOrWhite As String = dt(0)("blackorwhite")
                 Dim listColumn As String = dt(0)("listcolumn")
                 ' Under Option Compare Text, "w" matches too. Any other value is treated as a list
@@ -90,7 +90,7 @@ Partial Public Module Promotions
                             "(SELECT ROW_NUMBER() over (order by cast(getdate() as timestamp)) as RowNum,value FROM STRING_SPLIT(@LC,',')) a inner join " & vbCrLf &
                             "(SELECT ROW_NUMBER() over (order by cast(getdate() as timestamp)) as RowNum,value FROM STRING_SPLIT(@LD,char(9))) b " & vbCrLf &
                             "on a.RowNum=b.RowNum"
-                        Dim dtFields As DataTable = SQLWithResults(s, True, 500000, "", "", False, "", "")
+                        Dim dtFields As DataTable = SQLWithResults(s, True)
                         s = $"select a.* from {PosTemp} a with (nolock), inventory b" & vbCrLf &
                             $"where a.upc=b.upc and b.storeid='{StoreNo}' " & vbCrLf &
                             "and a.quantity>0 "
@@ -119,9 +119,8 @@ Partial Public Module Promotions
             End If
             ' Restricts the lines to products that allow discounts and have a positive price, and
             ' drops the special upcs.
-            query = "select a.* from (" & s & ") a, rpproducts b where a.productid=b.productid and b.allowdiscount=1 and a.saleprice>0" & vbCrLf &
+            Return "select a.* from (" & s & ") a, rpproducts b where a.productid=b.productid and b.allowdiscount=1 and a.saleprice>0" & vbCrLf &
                 "          and a.upc<>'lwy payment' and left(upc,2)<>'!!'"
-            Return query
         Catch ex As Exception
             ' An empty string signals failure to the caller.
             Return ""
@@ -137,7 +136,7 @@ Partial Public Module Promotions
             ' Finds lines carrying an automatic promotion but no discount, which are priced by
             ' quantity.
             s = $"select * from {PosTemp} where discount=0 and autodiscountapplied=1 and promotions<>'' and quantity>0"
-            dt = SQLWithResults(s, True, 500000, "", "", False, "", "")
+            dt = SQLWithResults(s, True)
             ' Only with "R" are the lines reset to the inventory sale price. Otherwise the rows
             ' are written back unchanged, and the update below matches nothing.
             If QtyDiscQType = "R" Then
@@ -145,7 +144,7 @@ Partial Public Module Promotions
                     Dim upc As String = row("upc").ToString().Replace("'", "''")
                     ' If the upc has no rpiv row for this store, indexing throws. The error text
                     ' is then returned.
-                    salePrice = SQLWithResults($"select saleprice from rpiv with (nolock) where upc='{upc}' and storeid='{StoreNo}'", True, 500000, "", "", False, "", "")(0)(0)
+                    salePrice = SQLWithResults($"select saleprice from rpiv with (nolock) where upc='{upc}' and storeid='{StoreNo}'", True)(0)(0)
                     row("saleprice") = salePrice
                     row("promotions") = ""
                     row("discount") = 0
@@ -158,7 +157,7 @@ Partial Public Module Promotions
             ' rather than copied.
             s = $"update a set a.saleprice=b.saleprice,a.discount=b.discount,a.promotions=b.promotions from {PosTemp} a, {tempTable} b " & vbCrLf &
                 "where a.id=b.id and (a.saleprice<>b.saleprice or a.discount<>b.discount or a.promotions<>b.promotions)"
-            SQLImmediate(s, True, 500000, "", "", False, "")
+            SQLImmediate(s, True)
             CalcSubTotals("")
             Return ""
         Catch ex As Exception
@@ -211,7 +210,7 @@ Partial Public Module Promotions
                         $"from promotions with (nolock) where allowdoubledip=0 and id in ({promos})"
                     ' A line is dropped if any of its promotions disallows double dipping. Lines
                     ' with no promotions are always kept.
-                    If SQLWithResults(s, True, 500000, "", "", False, "", "").Rows.Count > 0 Then
+                    If SQLWithResults(s, True).Rows.Count > 0 Then
                         Continue For
                     End If
                 End If

@@ -35,7 +35,7 @@ Partial Public Module Promotions
         Dim customerid As String
         ' The customer comes from the row for this store and register. With no row there is no
         ' customer discount.
-        Dim dtC As DataTable = SQLWithResults($"select * from {RENROZOTempDB}.dbo.POSCustomer with (nolock) where storeid='{SqlText(StoreNo)}' and register='{SqlText(CashRegisterNo)}'", False, 500000, "", "", False, "", "")
+        Dim dtC As DataTable = SQLWithResults($"select * from {RENROZOTempDB}.dbo.POSCustomer with (nolock) where storeid='{SqlText(StoreNo)}' and register='{SqlText(CashRegisterNo)}'", False)
 
         If dtC.Rows.Count > 0 Then
             customerid = dtC(0).Item("Customerid")
@@ -51,7 +51,7 @@ Partial Public Module Promotions
             "end as OnSaleFigure,FromDate,Todate,lastModified,UserCode,StoreID from onsale with (nolock) " & vbCrLf &
             $"where onsaletype='E' and onsaleid='{SqlText(customerid)}' and storeid in('{SqlText(StoreNo)}','zzzzz') " &
             "and fromdate<getdate() and todate>getdate() order by storeid"
-            onSale = SQLWithResults(strOnSale, False, 500000, "", "", False, "", "")
+            onSale = SQLWithResults(strOnSale, False)
             If onSale.Rows.Count > 0 Then
                 ' The query maps a stored 30001 to 0. A figure of 0 marks the item as excluded.
                 If onSale(0)("onsalefigure") = 0 Then ' become 30001
@@ -110,7 +110,7 @@ Partial Public Module Promotions
             $"        lastModified,UserCode,StoreID from onsale with (nolock) where onsaletype='{SqlText(vOnSaleType)}' and onsaleid='{SqlText(vOnSaleID)}' " & vbCrLf &
             "        and storeid in('" & SqlText(StoreNo) & "','zzzzz') and getdate() between fromdate and todate order by storeid"
         ' onSale is shared and is overwritten by every lookup.
-        onSale = SQLWithResults(strOnSale, False, 500000, "", "", False, "", "")
+        onSale = SQLWithResults(strOnSale, False)
         If onSale.Rows.Count > 0 Then
             If onSale(0)("onsalefigure") = 0 Then ' become 30001
                 Excluded = True

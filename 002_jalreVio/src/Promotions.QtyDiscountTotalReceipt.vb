@@ -23,12 +23,12 @@ Partial Public Module Promotions
             If TotalQuantity = 0 Then
                 Return ""
             End If
-            Dim IndivItems2 = SQLWithResults($"select *,cast('' as varchar(1)) as DiscQty from {TempTable} order by subtotal/quantity desc", True, 500000, "", "", False, "", "")
+            Dim IndivItems2 = SQLWithResults($"select *,cast('' as varchar(1)) as DiscQty from {TempTable} order by subtotal/quantity desc", True)
             If QtyDiscQType = "R" Then
                 For Each rp As DataRow In IndivItems2.Rows
                     ' A UPC with no rpiv row for this store makes dt2(0)(0) throw, which ends in
                     ' the error return.
-                    Dim dt2 = SQLWithResults($"select saleprice from rpiv with (nolock) where upc='{Replace(rp!upc.ToString(), "'", "''")}' and storeid='{Replace(CStr(StoreNo), "'", "''")}'", True, 500000, "", "", False, "", "")
+                    Dim dt2 = SQLWithResults($"select saleprice from rpiv with (nolock) where upc='{Replace(rp!upc.ToString(), "'", "''")}' and storeid='{Replace(StoreNo, "'", "''")}'", True)
                     rp!saleprice = CDec(dt2(0)(0))
                     rp!subtotal = rp!saleprice * rp!quantity - rp!discount
                 Next
@@ -98,7 +98,7 @@ Partial Public Module Promotions
             DataTableToSQLTable(IndivItems2, TempTable)
             ' Narrowing to two decimals rounds the stored discounts to cents before they are
             ' summed per line.
-            SQLImmediate($"alter table {TempTable} alter column discount decimal(12,2)", True, 500000, "", "", False, "")
+            SQLImmediate($"alter table {TempTable} alter column discount decimal(12,2)", True)
             ' Rows still marked % become amounts (unit price times percent). Discounts are summed
             ' per line id, and the NOT LIKE guard skips lines whose Promotions list already holds
             ' this promotion, so a rerun adds nothing.
@@ -108,7 +108,7 @@ a.Promotions=concat(a.Promotions,',','{Replace(r!id.ToString(), "'", "''")}') fr
 (select id,saleprice,discounttype,sum(discount) as discount 
 from {TempTable} group by id,discounttype,saleprice) b 
 where a.id=b.id and not concat(a.Promotions,',') like '%,{Replace(r!id.ToString(), "'", "''")},%'"
-            SQLImmediate(CreateTempTableQuery, True, 500000, "", "", False, "")
+            SQLImmediate(CreateTempTableQuery, True)
             ' Subtotals are recomputed only after the discounts are written to PosTemp.
             CalcSubTotals("Qty Discount")
             Return ""
@@ -219,7 +219,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{Replace(r!id.ToString(
             If TotalQuantity = 0 Then
                 Return ""
             End If
-            Dim IndivItems2 = SQLWithResults($"select * from {TempTable} order by subtotal/quantity desc", True, 500000, "", "", False, "", "")
+            Dim IndivItems2 = SQLWithResults($"select * from {TempTable} order by subtotal/quantity desc", True)
             Dim TotalSubtotal As Decimal
             TotalSubtotal = 0
             For i = 0 To IndivItems2.Rows.Count - 1
@@ -227,8 +227,6 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{Replace(r!id.ToString(
             Next
             Dim TotalDiscount As Decimal
             TotalDiscount = r!TotalReceiptDiscountFigure
-            Dim TotalDiscount2 As Decimal
-            TotalDiscount2 = r!TotalReceiptDiscountFigure
             Dim itemDiscount As Decimal
             Dim TotalSubtotal2 As Decimal
             ' The minimum is checked against the sum of unit prices, one per row, not against the
@@ -247,11 +245,11 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{Replace(r!id.ToString(
                         IndivItems2(i)!discountType = "$"
                     Else
                         IndivItems2(i)!discounttype = "$"
-                        IndivItems2(i)!discount += IndivItems2(i)!subtotal / IndivItems2(i)!quantity * TotalDiscount2 / 100.0
+                        IndivItems2(i)!discount += IndivItems2(i)!subtotal / IndivItems2(i)!quantity * TotalDiscount / 100.0
                     End If
                 Next
                 DataTableToSQLTable(IndivItems2, TempTable)
-                SQLImmediate($"alter table {TempTable} alter column discount decimal(12,2)", True, 500000, "", "", False, "")
+                SQLImmediate($"alter table {TempTable} alter column discount decimal(12,2)", True)
                 CreateTempTableQuery = $"update {TempTable} set discounttype='$', discount=subtotal/cast(quantity as decimal(18,2)) * discount / 100.0 where discounttype='%'
         update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{Replace(r!id.ToString(), "'", "''")}') 
         from {PosTemp} a,
@@ -262,7 +260,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{Replace(r!id.ToString(
             ' Still empty when the minimum is not reached, so nothing is written and subtotals are
             ' left alone.
             If CreateTempTableQuery <> "" Then
-                SQLImmediate(CreateTempTableQuery, True, 500000, "", "", False, "")
+                SQLImmediate(CreateTempTableQuery, True)
                 CalcSubTotals("Total Receipt")
             End If
             Return ""

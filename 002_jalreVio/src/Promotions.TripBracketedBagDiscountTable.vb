@@ -22,7 +22,7 @@ Partial Module Promotions
             SQL = CreateTempTable(TempTableName, DiscountList)
             If SQL <> "" Then Return SQL
             If TotalQuantity = 0 Then Return ""
-            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True, 500000, "", "", False, "", "")
+            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True)
             ss = 0
             For i As Integer = 0 To dt.Rows.Count - 1
                 ' The threshold total adds one unit price per line, not line subtotals. A line
@@ -33,7 +33,7 @@ Partial Module Promotions
             If SQL = "" Then
                 Return ""
             End If
-            dt = Common.SQLWithResults(SQL, True, 500000, "", "", False, "", "")
+            dt = Common.SQLWithResults(SQL, True)
             If dt.Rows.Count = 0 Then
                 Return ""
             End If
@@ -41,7 +41,7 @@ Partial Module Promotions
             SQL = CreateTempTable(TempTableName, dt)
             If SQL <> "" Then Return SQL
             If TotalQuantity = 0 Then Return ""
-            dt = Common.SQLWithResults(String.Format("select * from {0} where promotions<>''", TempTableName), True, 500000, "", "", False, "", "")
+            dt = Common.SQLWithResults(String.Format("select * from {0} where promotions<>''", TempTableName), True)
             For Each r1 As DataRow In dt.Rows
                 Dim j() As String = Split(r1!promotions, ",")
                 ' Promotions is built by appending a comma and an id, so element 0 is the text
@@ -49,12 +49,12 @@ Partial Module Promotions
                 For i1 As Integer = 1 To j.Count - 1
                     ' Lines already holding a promotion that disallows double dipping are dropped
                     ' from this deal.
-                    If Common.SQLWithResults(String.Format("select * from promotions where id={0} and allowdoubledip=0", j(i1)), True, 500000, "", "", False, "", "").Rows.Count > 0 Then
-                        Common.SQLImmediate(String.Format("delete {0} where id={1}", TempTableName, r1!id), True, 500000, "", "", False, "")
+                    If Common.SQLWithResults(String.Format("select * from promotions where id={0} and allowdoubledip=0", j(i1)), True).Rows.Count > 0 Then
+                        Common.SQLImmediate(String.Format("delete {0} where id={1}", TempTableName, r1!id), True)
                     End If
                 Next
             Next
-            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True, 500000, "", "", False, "", "")
+            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True)
             If dt.Rows.Count = 0 Then Return ""
             tq = 0
 
@@ -88,12 +88,12 @@ Partial Module Promotions
                             tripamount = dt(i)!subtotal / dt(i)!quantity / tq * tripamt
                             ' The share is rounded to cents through the F2 string before it is
                             ' accumulated, so the remainder matches the amounts actually stored.
-                            tripadjDecimal += CDec(tripamount).ToString("F2")
+                            tripadjDecimal += tripamount.ToString("F2")
                         End If
 
                         ' The existing discount is added to, not replaced. The update below then
                         ' writes this total back onto the sale line.
-                        dt(i)!discount += CDec(tripamount).ToString("F2")
+                        dt(i)!discount += tripamount.ToString("F2")
                         dt(i)!discountType = "$"
                     Else
                         dt(i)!discounttype = "$"
@@ -103,7 +103,7 @@ Partial Module Promotions
                 Common.DataTableToSQLTable(dt, TempTableName)
                 ' Discount is stored to two decimal places before being copied onto the sale
                 ' lines.
-                Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True, 500000, "", "", False, "")
+                Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True)
 
 
                 ' Sums the discount per sale line id. Lines already tagged with this promotion id
@@ -115,7 +115,7 @@ from {TempTableName} group by id,discounttype) b
 where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
 
 
-                Common.SQLImmediate(SQL, True, 500000, "", "", False, "")
+                Common.SQLImmediate(SQL, True)
                 ' Subtotals are recalculated only when the deal was applied.
                 CalcSubTotals("Trip")
             End If
@@ -138,7 +138,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             SQL = CreateTempTable(TempTableName, DiscountList)
             If SQL <> "" Then Return SQL
             If TotalQuantity = 0 Then Return ""
-            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True, 500000, "", "", False, "", "")
+            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True)
             ss = 0
             For i As Integer = 0 To dt.Rows.Count - 1
                 ss += dt(i)!subtotal / dt(i)!quantity
@@ -156,7 +156,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             Next
 
             Common.DataTableToSQLTable(dt, TempTableName)
-            Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True, 500000, "", "", False, "")
+            Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True)
             SQL = $"update {TempTableName} set discounttype='$', discount=subtotal/cast(quantity as decimal(18,2)) * discount / 100.0 where discounttype='%'
         update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{r!id}') 
         from {Common.PosTemp} a,
@@ -166,7 +166,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             ' When no bracket is reached, nothing is written back and subtotals are left as they
             ' are.
             If tpct <> 0 Then
-                Common.SQLImmediate(SQL, True, 500000, "", "", False, "")
+                Common.SQLImmediate(SQL, True)
                 CalcSubTotals("Bracketed")
             End If
 
@@ -186,7 +186,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             If sql = "" Then
                 Return ""
             End If
-            bagdt = Common.SQLWithResults(sql, True, 500000, "", "", False, "", "")
+            bagdt = Common.SQLWithResults(sql, True)
             If bagdt.Rows.Count = 0 Then Return ""
             TempTableName = Common.GetTempTableName("promoBagDisc")
             sql = CreateTempTable(TempTableName, bagdt)
@@ -195,7 +195,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
 
             Dim dt As DataTable
 
-            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True, 500000, "", "", False, "", "")
+            dt = Common.SQLWithResults(String.Format("select * from {0} order by subtotal/quantity desc", TempTableName), True)
 
             Dim tpct As Decimal
             For i As Integer = 0 To dt.Rows.Count - 1
@@ -206,7 +206,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             Next
             tpct = r!itemsinbagdiscount
             Common.DataTableToSQLTable(dt, TempTableName)
-            Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True, 500000, "", "", False, "")
+            Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True)
 
             sql = $"update {TempTableName} set discounttype='$', discount=subtotal/cast(quantity as decimal(18,2)) * {tpct} / 100.0 where discounttype='%'
         update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{r!id}') 
@@ -214,7 +214,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             (select id,discounttype,sum(discount) as discount 
             from {TempTableName} group by id,discounttype) b 
             where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
-            Common.SQLImmediate(sql, True, 500000, "", "", False, "")
+            Common.SQLImmediate(sql, True)
             CalcSubTotals("Bag")
             Return ""
         Catch ex As Exception
@@ -242,7 +242,7 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             Dim dr2 As DataRow()
             Dim pct, disc As Decimal
 
-            dt = Common.SQLWithResults($"select * from {TempTableName}", True, 500000, "", "", False, "", "")
+            dt = Common.SQLWithResults($"select * from {TempTableName}", True)
 
             For i As Integer = 0 To dt.Rows.Count - 1
                 If DoubleDipItem(r, dt(i)) Then
@@ -274,14 +274,14 @@ where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%'"
             Next
 
             Common.DataTableToSQLTable(dt, TempTableName)
-            Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True, 500000, "", "", False, "")
+            Common.SQLImmediate($"alter table {TempTableName} alter column discount decimal(12,2)", True)
             sql = $"update {TempTableName} set discounttype='$', discount=subtotal/cast(quantity as decimal(18,2)) * discount / 100.0 where discounttype='%'
         update a set a.autodiscountapplied=1,a.discount=b.discount,a.discounttype=b.discounttype,a.Promotions=concat(a.Promotions,',','{r!id}') 
         from {Common.PosTemp} a,
             (select id,discounttype,sum(discount) as discount 
             from {TempTableName} group by id,discounttype) b 
             where a.id=b.id and not concat(a.Promotions,',') like '%,{r!id},%' and b.discount<>0 "
-            Common.SQLImmediate(sql, True, 500000, "", "", False, "")
+            Common.SQLImmediate(sql, True)
             CalcSubTotals("Disc Table")
             Return ""
         Catch ex As Exception

@@ -37,7 +37,7 @@ Partial Public Module Promotions
             ' The ini file is rebuilt from central settings unless the running assembly is rppos7.
             If My.Application.Info.AssemblyName <> "rppos7" Then CreateINIFromCentral("c:\pos\renrozo.ini")
             POSCalcInjection = GetFromINI("POSCalcInjection")
-            dt = SQLWithResults($"select * from {RENROZOTempDB}.dbo.POSCustomer with (nolock) where storeid='{Replace(StoreNo, "'", "''")}' and register='{Replace(CashRegisterNo, "'", "''")}'", False, 500000, "", "", False, "", "")
+            dt = SQLWithResults($"select * from {RENROZOTempDB}.dbo.POSCustomer with (nolock) where storeid='{Replace(StoreNo, "'", "''")}' and register='{Replace(CashRegisterNo, "'", "''")}'", False)
             If dt.Rows.Count > 0 Then
                 ' Only the first customer attached to this store and register is used. With none,
                 ' only promotions that need no customer qualify.
@@ -79,7 +79,7 @@ from promotions with (nolock)
             If PromoCustomerID = "" Then
                 tp &= vbCrLf & "and customerrequired=0"
             Else
-                dt = SQLWithResults($"select * from rpcust with (nolock) where customerid='{Replace(PromoCustomerID, "'", "''")}'", True, 500000, "", "", False, "", "")
+                dt = SQLWithResults($"select * from rpcust with (nolock) where customerid='{Replace(PromoCustomerID, "'", "''")}'", True)
                 If dt(0)("member") <> "Y" Then
                     tp &= vbCrLf & "and membersonly<>1"
                 End If
@@ -129,7 +129,7 @@ Coalesce(BracketAmount6,0) as BracketAmount6,Coalesce(BracketPCT6,0) as BracketP
 Coalesce(CustListID,0) as CustListID,Coalesce(ExcludeListID,0) as ExcludeListID 
 From Promotions with (nolock) Where promotiontype = 8 and isActive=1
                      Order By priority"
-            outdt = SQLWithResults(tp, True, 500000, "", "", False, "", "")
+            outdt = SQLWithResults(tp, True)
             ' With no promotion selected the loop below has nothing to run, but the reset still takes
             ' off the discounts applied automatically on an earlier pass.
             If outdt.Rows.Count > 0 Then
@@ -151,7 +151,7 @@ From Promotions with (nolock) Where promotiontype = 8 and isActive=1
             tp &= vbCrLf & $"update {PosTemp} set discountAmount=case when discountAmount is null then 0 else discountAmount end,
 Promotions=case when Promotions is null then '' else Promotions end,
 Season=case when Season Is null then '' else Season end"
-            SQLImmediate(tp, True, 500000, "", "", False, "")
+            SQLImmediate(tp, True)
             ' The reset above already put the subtotals back to price times quantity, so promotions start
             ' from undiscounted prices. CalcSubTotals only touches lines still marked autodiscountapplied=1
             ' (the couponed lines that CouponDisablesMixAndMatch kept).
@@ -167,12 +167,12 @@ Season=case when Season Is null then '' else Season end"
                     If selectCriteria = "" Then Continue For
                     ExcludeTemp = GetMatchListQuery(r, "ExcludeListId")
                     If ExcludeTemp <> "" Then
-                        ExcludeDT = SQLWithResults(ExcludeTemp, True, 500000, "", "", False, "", "")
+                        ExcludeDT = SQLWithResults(ExcludeTemp, True)
                     End If
                     ' Lines come back ordered by unit price, cheapest first, and any line whose
                     ' UPC is on the exclude list is dropped.
                     selectCriteria = $"select * from ({selectCriteria}) x where not exists({ExcludeTemp} and x.upc=upc) order by subtotal/quantity"
-                    DiscountList = SQLWithResults(selectCriteria, True, 500000, "", "", False, "", "")
+                    DiscountList = SQLWithResults(selectCriteria, True)
                     If DiscountList.Rows.Count = 0 Then Continue For
                     ' Lines already used by an earlier promotion are taken out of DiscountList. If
                     ' none are left, the promotion is skipped.
@@ -235,7 +235,7 @@ Season=case when Season Is null then '' else Season end"
     ''' </summary>
     Private Function FilterByCustomerList(sqlTbl As String) As DataTable
         Try
-            Dim tbX As DataTable = SQLWithResults($"select * from {sqlTbl}", True, 500000, "", "", False, "", "")
+            Dim tbX As DataTable = SQLWithResults($"select * from {sqlTbl}", True)
             Dim FilteredPromotions As String = GetTempTableName("FilteredPromotions")
             Dim tp As String
             DelTemp(FilteredPromotions)
@@ -248,14 +248,14 @@ Season=case when Season Is null then '' else Season end"
             Dim updatesql As String = ""
             For Each r As DataRow In tbX.Rows
                 If Val(r("custlistid")) <> 0 Then
-                    PromoListyn = SQLWithResults($"select blackorwhite from promotionlistshdr with (nolock) where id={Val(r("custlistid"))}", True, 500000, "", "", False, "", "").Rows(0)(0)
+                    PromoListyn = SQLWithResults($"select blackorwhite from promotionlistshdr with (nolock) where id={Val(r("custlistid"))}", True).Rows(0)(0)
                     If PromoListyn = "W" Then
-                        If SQLWithResults($"select * from promotionlistsview where id={Val(r("custlistid"))} and content='{Replace(PromoCustomerID, "'", "''")}'", True, 500000, "", "", False, "", "").Rows.Count > 0 Then updatesql &= Val(r("id")) & ","
+                        If SQLWithResults($"select * from promotionlistsview where id={Val(r("custlistid"))} and content='{Replace(PromoCustomerID, "'", "''")}'", True).Rows.Count > 0 Then updatesql &= Val(r("id")) & ","
                     Else
                         If PromoCustomerID = "" Then
                             updatesql &= Val(r("id")) & ","
                         Else
-                            If Not SQLWithResults($"select * from promotionlistsview where id={Val(r("custlistid"))} and content='{Replace(PromoCustomerID, "'", "''")}'", True, 500000, "", "", False, "", "").Rows.Count > 0 Then updatesql &= Val(r("id")) & ","
+                            If Not SQLWithResults($"select * from promotionlistsview where id={Val(r("custlistid"))} and content='{Replace(PromoCustomerID, "'", "''")}'", True).Rows.Count > 0 Then updatesql &= Val(r("id")) & ","
                         End If
                     End If
                 Else
@@ -267,9 +267,8 @@ Season=case when Season Is null then '' else Season end"
                 updatesql = $"insert into {FilteredPromotions} select * from {sqlTbl} where id in({TruncateLastCharacters(updatesql, 1)})"
                 tp &= vbCrLf & updatesql
             End If
-            SQLImmediate(tp, True, 500000, "", "", False, "")
-            Dim SQLtempPosTemp As DataTable = SQLWithResults($"select * from {FilteredPromotions} order by priority", False, 500000, "", "", False, "", "")
-            Return SQLtempPosTemp
+            SQLImmediate(tp, True)
+            Return SQLWithResults($"select * from {FilteredPromotions} order by priority", False)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -286,7 +285,7 @@ Season=case when Season Is null then '' else Season end"
             tp &= vbCrLf & $"update {PosTemp} Set discount=saleprice*quantity where discount>saleprice*quantity And quantity>0 and discounttype='$' and saleprice>0"
             tp &= vbCrLf & $"update {PosTemp} Set discountAmount=discount where discounttype='$' and autodiscountapplied=1 and quantity>0  and saleprice>0"
             tp &= vbCrLf & $"update {PosTemp} set subtotal=(saleprice*quantity)-discountamount where autodiscountapplied=1 and quantity>0  and saleprice>0"
-            SQLImmediate(tp, True, 500000, "", "", False, "")
+            SQLImmediate(tp, True)
             WhyDisc(Reason)
         Catch ex As Exception
         End Try
@@ -312,8 +311,8 @@ Season=case when Season Is null then '' else Season end"
                     RemoveLines.Add(r2)
                 End If
             Next
-            For Each tempy In RemoveLines
-                DiscountList.Rows.Remove(tempy)
+            For Each line In RemoveLines
+                DiscountList.Rows.Remove(line)
             Next
             If DiscountList.Rows.Count <= 0 Then Return False
             Return True
@@ -333,7 +332,7 @@ Season=case when Season Is null then '' else Season end"
             Dim tp As String
             Dim sqlTemp As DataTable
             Dim EMsg As String
-            sqlTemp = SQLWithResults($"select top 1 * from {PosTemp}", True, 500000, "", "", False, "", "")
+            sqlTemp = SQLWithResults($"select top 1 * from {PosTemp}", True)
             ' The cast gives the id column no identity property, so the same line id can be
             ' inserted once per unit.
             tp = "select cast(0 as int) as id "
@@ -343,7 +342,7 @@ Season=case when Season Is null then '' else Season end"
             ' Select * in the inserts lines up with this column list only while id is PosTemp's
             ' first column.
             tp &= $" into {tb} from {PosTemp} where 1=2"
-            SQLImmediate(tp, True, 500000, "", "", False, "")
+            SQLImmediate(tp, True)
             tp = ""
             If DiscList.Rows.Count > 0 Then
                 For Each r As DataRow In DiscList.Rows
@@ -360,7 +359,7 @@ Season=case when Season Is null then '' else Season end"
             ' Dollar discounts become per unit, e.g. 6 off a quantity of 3 gives each row
             ' saleprice-2 with quantity 1.
             tp &= vbCrLf & $"update {tb} set subtotal=saleprice-discount,quantity=1 where discountType='$'"
-            EMsg = SQLImmediate(tp, True, 500000, "", "", False, "")
+            EMsg = SQLImmediate(tp, True)
             If EMsg = "" Then Return ""
             Return "Error in promo create temp tb" & vbCrLf & EMsg
         Catch ex As Exception
