@@ -12,11 +12,10 @@ namespace EvnoTix
         /// Columns before leftStartIndex and the last rightStartIndex-1 columns are never removed.
         /// Every other column must hold decimal-convertible values or null.
         /// </summary>
-        public static void Trim0OnHand(DataTable dtQueryMatrix, int leftStartIndex = 3, int rightStartIndex = 4, int minimmumColumnsQuantity = 6)
+        public static void Trim0OnHand(DataTable dtQueryMatrix, int leftStartIndex = 3, int rightStartIndex = 4, int minimumColumnsQuantity = 6)
         {
             // Trim rows from right and left. Up to but not including minimum column quantity
 
-            var mcq = minimmumColumnsQuantity; // We always like to have "OnHand" column even if it is all zeroes
             #region Trimm right side
             var rangeStartIndex = leftStartIndex;
             var leftToInclude = rightStartIndex;
@@ -63,7 +62,7 @@ namespace EvnoTix
                 }
             }
 
-            if (dtQueryMatrix.Columns.Count <= mcq) return;
+            if (dtQueryMatrix.Columns.Count <= minimumColumnsQuantity) return; // We always like to have "OnHand" column even if it is all zeroes
             #endregion
 
             #region Trimm left side

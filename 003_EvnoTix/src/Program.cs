@@ -4,8 +4,6 @@ using Microsoft.AspNetCore;
 using Microsoft.AspNetCore.Hosting;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Hosting;
-using Microsoft.VisualBasic.CompilerServices;
-using Microsoft.Win32;
 namespace EvnoTix
 {
     public class Program
@@ -14,8 +12,7 @@ namespace EvnoTix
         {
             if (args.Length < 1)
             {
-                Exception argEx = new Exception("You must specify command line argument (i.e. 192.168.1.100:8080)");
-                throw argEx;
+                throw new Exception("You must specify command line argument (i.e. 192.168.1.100:8080)");
             }
 
             // args[0] is rewritten before building the host because UseUrls reads args[0].
@@ -24,28 +21,26 @@ namespace EvnoTix
         }
 
 
-        private static string GetURL(string args)
+        private static string GetURL(string address)
         {
             bool httpsInUse = false;
 
-            string portGlobal = $"localhost:5000";
+            string portGlobal = "localhost:5000";
 
-            if (args.Length < 1)
+            if (address.Length < 1)
             {
-                Exception argEx = new Exception("You must specify command line argument (i.e. 192.168.1.100:8080)");
-                throw argEx;
+                throw new Exception("You must specify command line argument (i.e. 192.168.1.100:8080)");
             }
-            portGlobal = args;
+            portGlobal = address;
 
             if (!portGlobal.Contains(":"))
             {
-                portGlobal = $"{portGlobal}" + ":5000";
+                portGlobal += ":5000";
             }
 
             if (portGlobal == "")
             {
-                Exception nullEx = new Exception("You must set global set up variable WepAppIp (i.e. 192.168.1.100:8080)");
-                throw nullEx;
+                throw new Exception("You must set global set up variable WepAppIp (i.e. 192.168.1.100:8080)");
             }
             if (httpsInUse)
             {
@@ -56,8 +51,7 @@ namespace EvnoTix
                 portGlobal = "http://" + portGlobal;
             }
 
-            args = portGlobal;
-            return args;
+            return portGlobal;
 
         }
 

@@ -11,7 +11,6 @@ using Microsoft.Extensions.Logging;
 using Microsoft.AspNetCore.Mvc.Razor;
 using DrareRel;
 using EvnoTix.Data;
-using Microsoft.VisualBasic.CompilerServices;
 using EvnoTix.Services;
 
 namespace EvnoTix
@@ -101,7 +100,7 @@ namespace EvnoTix
             string iniPath = GetDrareRelINIfilePath();
             Common.CreateINIFromCentral(iniPath);
             
-            var d = Common.SQLWithResults("select AppID, AppName from WebApps  with (nolock) Where isVisible = 1;", false, 500000);
+            var d = Common.SQLWithResults("select AppID, AppName from WebApps  with (nolock) Where isVisible = 1;");
             if (d == null || d.Rows.Count == 0)
             {
                 throw new System.Exception("Can not find applications.");

@@ -95,7 +95,7 @@ WHERE ws.[Appid] = @AppId ORDER BY ws.[lastupdate] ", id), false);
 
             if (dt == null)
                 return users;
-            AppUser a = new AppUser();
+            AppUser a;
 
             foreach(DataRow r in dt.Rows)
             {

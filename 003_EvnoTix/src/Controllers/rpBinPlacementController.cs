@@ -104,7 +104,7 @@ namespace EvnoTix.Controllers
             catch (Exception ex)
             {
                 _logger.Log(LogLevel.Error, default(EventId), "exception in GetParametersList with query " + id.ToString(), ex, null);
-                ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + ex.Message.ToString();
+                ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + ex.Message;
 
             }
 
@@ -132,7 +132,7 @@ namespace EvnoTix.Controllers
                 {
                     dt = new DataTable();
                     _logger.Log(LogLevel.Error, default(EventId), "exception while running query " + id.ToString(), ex, null);
-                    ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + ex.Message.ToString();
+                    ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + ex.Message;
                 }
             }
             else

@@ -76,9 +76,7 @@ namespace EvnoTix.Controllers
 
       ViewData["UserName"] = HttpContext.Session.GetString("UserName");
 
-      /// <summary>
-      /// Read query from DB
-      /// </summary> 
+      // Read query from DB
       var qry = this._RENROZOData.SQLWithResults("SELECT Query, QueryName, [TempTable], [AppendToQry] FROM rpQueries  with (nolock) WHERE QueryID =" + id.ToString(), false);
       if (qry == null || qry.Rows.Count == 0 || qry.Rows[0][0] == null)
       {
@@ -103,7 +101,7 @@ namespace EvnoTix.Controllers
       catch (Exception x)
       {
         _logger.Log(LogLevel.Error, default(EventId), "exception in GetParametersList with query " + id.ToString(), x, null);
-        ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + x.Message.ToString();
+        ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + x.Message;
       }
       if (!parameters.Any())
       {
@@ -124,7 +122,7 @@ namespace EvnoTix.Controllers
         {
           dt = new DataTable();
           _logger.Log(LogLevel.Error, default(EventId), "exception while running query " + id.ToString(), x, null);
-          ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + x.Message.ToString();
+          ViewData["ErrorMessage"] = "Query " + id.ToString() + " exception:" + x.Message;
         }
       }
       else //  если есть параметры то значит они будут во втором запросе этой страницы, первый нужен чтоб увидеть параметры
@@ -144,7 +142,7 @@ namespace EvnoTix.Controllers
       var parametersView = new List<RpQueryParameterView>();
       foreach (var p in parameters)
       {        
-          parametersView.Add((RpQueryParameterView)p);        
+          parametersView.Add(p);        
       }
       var model = new RpQueryViewModel(this._params, parametersView);
       if (dt != null && dt.Rows.Count > 0)
@@ -225,13 +223,13 @@ namespace EvnoTix.Controllers
         if (dt == null)
         {
           dt = new DataTable();
-          throw new Exception($"No results were returned ");
+          throw new Exception("No results were returned ");
         }
       }
       catch (Exception x)
       {
         _logger.Log(LogLevel.Error, default(EventId), "", x, null, HttpContext.Session.GetString("UserName"), query, queryId);
-        ViewData["ErrorMessage"] += "Error while processing Query: " + x.Message.ToString();
+        ViewData["ErrorMessage"] += "Error while processing Query: " + x.Message;
       }
 
       var ds = new DataSet();
@@ -241,7 +239,7 @@ namespace EvnoTix.Controllers
       var parametersViewModel = new List<RpQueryParameterView>();
       foreach (var p in parameters)
       {        
-          parametersViewModel.Add((RpQueryParameterView)p);        
+          parametersViewModel.Add(p);        
       }
       var queryModel = new RpQueryViewModel(this._params, parametersViewModel);
       if (dt != null && dt.Rows.Count > 0)
