@@ -273,8 +273,7 @@ namespace EvnoTix.Controllers
         {
             foreach (RpQueryParameter param in parameters)
             {
-                // inside a quoted literal the marker becomes '+@name+', so the literal's text joins the value
-                query = Regex.Replace(query, Regex.Escape(param.Placeholder), m => query.Substring(0, m.Index).Count(c => c == '\'') % 2 == 1 ? "'+" + param.ParameterName + "+'" : param.ParameterName);
+                query = param.ReplaceMarkerIn(query);
             }
             return query;
         }

@@ -268,8 +268,7 @@ namespace EvnoTix.Controllers
     {
       foreach (var parameter in parameters)
       {
-        // inside a quoted literal the marker becomes '+@name+', so the literal's text joins the value
-        query = Regex.Replace(query, Regex.Escape(parameter.Placeholder), m => query.Substring(0, m.Index).Count(c => c == '\'') % 2 == 1 ? "'+" + parameter.ParameterName + "+'" : parameter.ParameterName);
+        query = parameter.ReplaceMarkerIn(query);
       }
       return query;
     }

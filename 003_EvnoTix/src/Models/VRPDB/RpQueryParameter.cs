@@ -1,3 +1,6 @@
+using System.Linq;
+using System.Text.RegularExpressions;
+
 namespace EvnoTix.Models.VRPDB
 {
   /// <summary>
@@ -47,5 +50,14 @@ namespace EvnoTix.Models.VRPDB
     /// The SQL parameter that carries Value where the marker stood.
     /// </summary>
     public string ParameterName => "@QueryParameter" + Id;
+
+    /// <summary>
+    /// Puts ParameterName where the marker stands in query; inside a quoted literal the marker
+    /// becomes '+@name+', so the literal's text joins the value.
+    /// </summary>
+    public string ReplaceMarkerIn(string query)
+    {
+      return Regex.Replace(query, Regex.Escape(Placeholder), m => query.Substring(0, m.Index).Count(c => c == '\'') % 2 == 1 ? "'+" + ParameterName + "+'" : ParameterName);
+    }
   }
 }
